@@ -133,6 +133,128 @@ Public Class WordControl
 
 #End Region
 
+#Region "COMMANDS"
+
+    ''' <summary>
+    ''' Runs the word commands in order until the parser returns an empty command name. A setting
+    ''' given to one command stays for the commands behind it. An unknown command returns
+    ''' IL_ERROR01 at once; a command that throws is reported, and with stopOnError the run ends
+    ''' there. Returns gErrorState.
+    ''' </summary>
+    Public Function doIt(ByVal commandParser As CommandParser) As Integer
+
+        Util.messageDebug("doIt() enter")
+
+        Dim commandName As String = commandParser.getNextCommandName()
+        While (Not commandName = "")
+
+            Dim paramParser As ParameterParser = New ParameterParser
+            paramParser.parseParameters(commandParser.getCurrentCommandParameters)
+            Dim fileName As String = paramParser.getAsSingleParameterValue(paramParser.getParameterValues("filename"))
+
+            Try
+                If (commandName = "open") Then
+                    debug = getBooleanParameter(paramParser, "debug", debug)
+                    appVisible = getBooleanParameter(paramParser, "appvisible", appVisible)
+                    screenUpdates = getBooleanParameter(paramParser, "screenupdates", screenUpdates)
+                    stopOnError = getBooleanParameter(paramParser, "stoponerror", stopOnError)
+                    openDocument(fileName, paramParser.getAsSingleParameterValue(paramParser.getParameterValues("password"), ""), getBooleanParameter(paramParser, "readonly", False))
+
+                ElseIf (commandName = "installaddin") Then
+                    installAddIn(fileName)
+
+                ElseIf (commandName = "saveas") Then
+                    Dim result As Integer = saveDocumentAs(fileName, CInt(paramParser.getAsSingleParameterValue(paramParser.getParameterValues("format"), "16")))
+                    If (result <> IL_SUCCESS) Then gErrorState = result
+
+                ElseIf (commandName = "close") Then
+                    closeDocument()
+
+                ElseIf (commandName = "quit") Then
+                    quitWord()
+
+                ElseIf (commandName = "objectinfo") Then
+                    objectInfo(fileName)
+
+                ElseIf (commandName = "objectinfo1") Then
+                    objectInfo1(fileName)
+
+                ElseIf (commandName = "acceptchanges") Then
+                    acceptChanges()
+
+                ElseIf (commandName = "trackchanges") Then
+                    trackchanges(getBooleanParameter(paramParser, "revisions", False), getBooleanParameter(paramParser, "moves", False), getBooleanParameter(paramParser, "formatting", False))
+
+                ElseIf (commandName = "unlinkfields") Then
+                    unlinkFields(paramParser.getParameterValuesLowercase("types"))
+
+                ElseIf (commandName = "unlinksequencefields") Then
+                    unlinkSequenceFields()
+
+                ElseIf (commandName = "markpages") Then
+                    markPages(getBooleanParameter(paramParser, "includefirstpage", False))
+
+                ElseIf (commandName = TAG_ACTION) Or (commandName = CAPTURE_ACTION) Then
+                    exportAltText = getBooleanParameter(paramParser, "exportalttext", exportAltText)
+                    useClipboardForCapturing = getBooleanParameter(paramParser, "useclipboardforcapturing", useClipboardForCapturing)
+                    employCopyPasteForCapturing = getBooleanParameter(paramParser, "employcopypasteforcapturing", employCopyPasteForCapturing)
+                    replaceSourceWithCapture = getBooleanParameter(paramParser, "replacesourcewithcapture", replaceSourceWithCapture)
+                    deleteCaptureTagAfterCapturing = getBooleanParameter(paramParser, "deletecapturetagaftercapturing", deleteCaptureTagAfterCapturing)
+                    cropCorrectionRight = CSng(paramParser.getAsSingleParameterValue(paramParser.getParameterValues("cropcorrectionright"), cropCorrectionRight.ToString))
+                    cropCorrectionBottom = CSng(paramParser.getAsSingleParameterValue(paramParser.getParameterValues("cropcorrectionbottom"), cropCorrectionBottom.ToString))
+                    captureNameMode = paramParser.getAsSingleParameterValue(paramParser.getParameterValuesLowercase("namesource"), captureNameMode)
+
+                    Dim types As List(Of String) = paramParser.getParameterValuesLowercase("types")
+                    If (types.Count = 0) Then types = New List(Of String) From {"table", "shape", "inlineshape", "omath"}
+
+                    processAllParts(types, paramParser.getParameterValuesLowercase("within"), _
+                                    paramParser.getAsSingleParameterValue(paramParser.getParameterValues("format"), "emf"), _
+                                    paramParser.getAsSingleParameterValue(paramParser.getParameterValues("externalpath")), _
+                                    commandName, paramParser.getParameterValues("skippedtablestyles"), _
+                                    getBooleanParameter(paramParser, "recurseintotables", False), captureNameMode)
+
+                ElseIf (commandName = "runmacro") Then
+                    Dim macroName As String = paramParser.getAsSingleParameterValue(paramParser.getParameterValues("name"))
+                    Dim result As Object = runNamedMacro(macroName, paramParser.getParameterValues("params"))
+                    Util.messageData(MODULE_NAME, commandName, Util.nameValuePair("name", macroName) & Util.nameValuePair("result", result))
+
+                ElseIf (commandName = "freezereftypes") Then
+                    freezeReftypes(paramParser.getParameterValuesLowercase("types"))
+
+                ElseIf (commandName = "findbookmarks") Then
+                    findBookmarksForObjects()
+
+                Else
+                    Util.messageError("unexpected command '" + commandName + "' in WordControl")
+                    Return IL_ERROR01
+                End If
+
+            Catch ex As Exception
+                Util.messageError("error '" & ex.ToString & "' in command '" & commandName & "' in WordControl")
+                gErrorState = IL_ERROR01
+                If stopOnError Then Return gErrorState
+            End Try
+
+            commandName = commandParser.getNextCommandName()
+
+        End While
+
+        Util.messageDebug("doIt() exit")
+        Return gErrorState
+
+    End Function
+
+    ''' <summary>
+    ''' "true" or "false", in any case; an absent parameter gives defaultValue.
+    ''' </summary>
+    Private Function getBooleanParameter(ByVal paramParser As ParameterParser, ByVal name As String, ByVal defaultValue As Boolean) As Boolean
+        Dim value As String = paramParser.getAsSingleParameterValue(paramParser.getParameterValuesLowercase(name), "")
+        If (value = "") Then Return defaultValue
+        Return (value = "true")
+    End Function
+
+#End Region
+
 #Region "MANAGE WORD PROCESS"
 
     Public Sub New()
@@ -1168,6 +1290,145 @@ Public Class WordControl
     End Function
 #End Region
 
+
+    ''' <summary>
+    ''' Walks the parts named in within (lowercase; none means all) in the order that
+    ''' Capturing.captureAllObjects walks them, and hands each part's range to
+    ''' processAllObjectsInRange. The counter starts at 0 and goes on from part to part, so the tag
+    ''' pass and the capture pass give an object the same generated name.
+    ''' </summary>
+    Public Sub processAllParts(types As List(Of String), _
+                               within As List(Of String), _
+                               format As String, _
+                               externalpath As String, _
+                               action As String, _
+                               skippedTableStyles As List(Of String), _
+                               recurseIntoTables As Boolean, _
+                               nameSource As String)
+        Util.messageDebug("processAllParts(types " & Util.listToString(types) & ", within " & Util.listToString(within) & ", action " & action & ") enter")
+
+        If (within.Count = 0) Then
+            within = New List(Of String) From {"body", "textbox", "footnote", "endnote", "header", "footer", "comment"}
+        End If
+
+        capturedObjectId = 0
+
+        If (within.Contains("body")) Then
+            Dim myrange As Word.Range = wordDocument.Range()
+            myrange.WholeStory()
+            capturedObjectId = processAllObjectsInRange(myrange, types, capturedObjectId, format, externalpath, action, skippedTableStyles, recurseIntoTables, nameSource, C_BODY)
+        End If
+
+        If (within.Contains("textbox")) Then
+            For Each myshape As Word.Shape In wordDocument.Shapes
+                If (myshape.Type = MsoShapeType.msoTextBox) Then
+                    capturedObjectId = processAllObjectsInRange(myshape.TextFrame.TextRange, types, capturedObjectId, format, externalpath, action, skippedTableStyles, recurseIntoTables, nameSource, C_TEXTBOX)
+                End If
+            Next
+        End If
+
+        If (within.Contains("footnote")) Then
+            For Each mynote As Word.Footnote In wordDocument.Footnotes
+                capturedObjectId = processAllObjectsInRange(mynote.Range, types, capturedObjectId, format, externalpath, action, skippedTableStyles, recurseIntoTables, nameSource, C_FOOTNOTE)
+            Next
+        End If
+
+        If (within.Contains("endnote")) Then
+            For Each mynote As Word.Endnote In wordDocument.Endnotes
+                capturedObjectId = processAllObjectsInRange(mynote.Range, types, capturedObjectId, format, externalpath, action, skippedTableStyles, recurseIntoTables, nameSource, C_ENDNOTE)
+            Next
+        End If
+
+        If (within.Contains("header")) Then
+            For Each mysection As Word.Section In wordDocument.Sections
+                For Each myheader As Word.HeaderFooter In mysection.Headers
+                    capturedObjectId = processAllObjectsInRange(myheader.Range, types, capturedObjectId, format, externalpath, action, skippedTableStyles, recurseIntoTables, nameSource, C_HEADER)
+                Next
+            Next
+        End If
+
+        If (within.Contains("footer")) Then
+            For Each mysection As Word.Section In wordDocument.Sections
+                For Each myfooter As Word.HeaderFooter In mysection.Footers
+                    capturedObjectId = processAllObjectsInRange(myfooter.Range, types, capturedObjectId, format, externalpath, action, skippedTableStyles, recurseIntoTables, nameSource, C_FOOTER)
+                Next
+            Next
+        End If
+
+        If (within.Contains("comment")) Then
+            If (wordDocument.Comments.Count > 0) Then
+                ' The comments pane is opened before comment ranges are walked, because every
+                ' capture goes through the window's Selection.
+                oWord.ActiveWindow.View.SplitSpecial = WdSpecialPane.wdPaneComments
+                For Each mycomment As Word.Comment In wordDocument.Comments
+                    capturedObjectId = processAllObjectsInRange(mycomment.Range, types, capturedObjectId, format, externalpath, action, skippedTableStyles, recurseIntoTables, nameSource, C_COMMENT)
+                Next
+            End If
+        End If
+
+        Util.messageDebug("processAllParts() exit")
+    End Sub
+
+    ''' <summary>
+    ''' Floating shapes have no text range of their own: the tag bookmark is put at the shape's
+    ''' selection, where findCapturingBookmarkForObject looks for it, and capture selects the shape.
+    ''' </summary>
+    Public Function processAllShapesInRange(myrange As Word.Range, _
+                                            counter As Integer, _
+                                            format As String, _
+                                            externalpath As String, _
+                                            action As String, _
+                                            nameSource As String, _
+                                            within As String _
+                                            ) As Object
+        Util.messageDebug("processAllShapesInRange(within " & within & ") enter")
+
+        Dim tagName As String = Nothing
+
+        With Me
+            For Each pShape As Word.Shape In myrange.ShapeRange
+                ' tag the object for follow-up processing
+                If (action = TAG_ACTION) Then
+                    tagName = .calculateCaptureTag("generate", C_SHAPE, counter, pShape)
+                    pShape.Select()
+                    wordDocument.ActiveWindow.Selection.Range.Bookmarks.Add(tagName)
+                ElseIf (action = CAPTURE_ACTION) Then
+                    tagName = .calculateCaptureTag(nameSource, C_SHAPE, counter, pShape)
+                    If IsNothing(tagName) Then
+                        Continue For
+                    End If
+
+                    pShape.Select()
+                    .captureSelection(C_SHAPE, "", tagName, counter, -1, -pShape.Width, 0, format, externalpath)
+
+                    ' Remove tag again?
+                    If deleteCaptureTagAfterCapturing Then
+                        .removeCapturingBookmark(tagName)
+                    End If
+                End If
+
+                If exportAltText Then
+                    .exportAltTextForObject(externalpath, tagName, pShape)
+                End If
+
+                ' advance to next object
+                counter += 1
+            Next pShape
+
+            processAllShapesInRange = counter
+        End With
+
+        Util.messageDebug("processAllShapesInRange() exit")
+    End Function
+
+    ''' <summary>
+    ''' Deletes the capture bookmark tagName where the document has it.
+    ''' </summary>
+    Public Sub removeCapturingBookmark(ByVal tagName As String)
+        If wordDocument.Bookmarks.Exists(tagName) Then
+            wordDocument.Bookmarks(tagName).Delete()
+        End If
+    End Sub
 
 #Region "CAPTURING HELPER"
 

@@ -50,8 +50,6 @@ Public Class Runner
         Util.messageDebug("-> running under account: " & System.Security.Principal.WindowsIdentity.GetCurrent().Name.ToString())
         Util.messageDebug("   with properties: " & _
                           "AuthenticationType=" & System.Security.Principal.WindowsIdentity.GetCurrent().AuthenticationType.ToString() & _
-                          " Groups=" & System.Security.Principal.WindowsIdentity.GetCurrent().Groups.ToString() & _
-                          " ImpersonationLevel=" & System.Security.Principal.WindowsIdentity.GetCurrent().ImpersonationLevel.ToString() & _
                           " IsAnonymous=" & System.Security.Principal.WindowsIdentity.GetCurrent().IsAnonymous.ToString() & _
                           " IsAuthenticated=" & System.Security.Principal.WindowsIdentity.GetCurrent().IsAuthenticated.ToString() & _
                           " IsGuest=" & System.Security.Principal.WindowsIdentity.GetCurrent().IsGuest.ToString() & _
