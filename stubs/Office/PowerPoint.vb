@@ -175,8 +175,8 @@ Namespace Microsoft.Office.Interop.PowerPoint
                 Case PpShapeFormat.ppShapeFormatWMF, PpShapeFormat.ppShapeFormatEMF
                     File.WriteAllBytes(PathName, metafileBytes)
                 Case PpShapeFormat.ppShapeFormatPNG
-                    Using bmp As New Bitmap(Math.Max(1, CInt(w)), Math.Max(1, CInt(h)))
-                        bmp.Save(PathName, Imaging.ImageFormat.Png)
+                    Using bmp As New Bitmap(Math.Max(1, CInt(w)), Math.Max(1, CInt(h))), fs = File.Create(PathName)
+                        bmp.Save(fs, Imaging.ImageFormat.Png)
                     End Using
                 Case Else
                     Throw New COMException("The stand-in does not export format " & Filter)

@@ -97,7 +97,7 @@ Namespace Microsoft.Office.Interop.Word
             ElseIf TypeOf el Is W.Drawing Then
                 ' An inline picture is one character; an anchored shape is a point, and the text
                 ' box it may hold is a story of its own.
-                If el.Descendants(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.Inline)().Any() Then Add(Chr(1), el)
+                If el.GetFirstChild(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.Inline)() IsNot Nothing Then Add(Chr(1), el)
             ElseIf TypeOf el Is W.FootnoteReference OrElse TypeOf el Is W.EndnoteReference Then
                 Add(Chr(2), el)
             ElseIf TypeOf el Is W.FieldChar Then

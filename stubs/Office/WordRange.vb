@@ -98,13 +98,13 @@ Namespace Microsoft.Office.Interop.Word
 
         Public ReadOnly Property InlineShapes As InlineShapes
             Get
-                Return New InlineShapes(Inside(Of W.Drawing)().Where(Function(d) d.Descendants(Of WP.Inline)().Any()).Select(Function(d) New InlineShape(Story, d)))
+                Return New InlineShapes(Inside(Of W.Drawing)().Where(Function(d) d.GetFirstChild(Of WP.Inline)() IsNot Nothing).Select(Function(d) New InlineShape(Story, d)))
             End Get
         End Property
 
         Public ReadOnly Property ShapeRange As Shapes
             Get
-                Return New Shapes(Inside(Of W.Drawing)().Where(Function(d) d.Descendants(Of WP.Anchor)().Any()).Select(Function(d) New Shape(Story, d)))
+                Return New Shapes(Inside(Of W.Drawing)().Where(Function(d) d.GetFirstChild(Of WP.Anchor)() IsNot Nothing).Select(Function(d) New Shape(Story, d)))
             End Get
         End Property
 
