@@ -661,7 +661,8 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
     End Class
 
-    Public Class Comment
+    ''' <summary>An object whose range is a whole story of its own.</summary>
+    Public MustInherit Class StoryPart
         Private ReadOnly story As Story
         Friend Sub New(story As Story)
             Me.story = story
@@ -673,16 +674,16 @@ Namespace Microsoft.Office.Interop.Word
         End Property
     End Class
 
-    Public Class HeaderFooter
-        Private ReadOnly story As Story
+    Public Class Comment : Inherits StoryPart
         Friend Sub New(story As Story)
-            Me.story = story
+            MyBase.New(story)
         End Sub
-        Public ReadOnly Property Range As Range
-            Get
-                Return New Range(story, 0, story.Length)
-            End Get
-        End Property
+    End Class
+
+    Public Class HeaderFooter : Inherits StoryPart
+        Friend Sub New(story As Story)
+            MyBase.New(story)
+        End Sub
     End Class
 
     ''' <summary>A w:sectPr; its headers and footers are the parts it names.</summary>
