@@ -210,7 +210,7 @@ Namespace Microsoft.Office.Interop.Word
         ''' <summary>The page's top margin plus 14 points for each paragraph (outside tables) or
         ''' table row above the position on its page.</summary>
         Public Function VerticalPosition(pos As Integer) As Single
-            Dim top As Single = PageStart(PageOf(pos))
+            Dim top As Integer = PageStart(PageOf(pos))
             Dim lines As Integer = 0
             For Each p In Elements(Of W.Paragraph)()
                 If p.Ancestors(Of W.TableCell)().Count() = 0 AndAlso StartOf(p) >= top AndAlso EndOf(p) <= pos Then lines += 1
@@ -218,7 +218,7 @@ Namespace Microsoft.Office.Interop.Word
             For Each r In Elements(Of W.TableRow)()
                 If StartOf(r) >= top AndAlso EndOf(r) <= pos Then lines += 1
             Next
-            Return Doc.TopMargin + 14 * lines
+            Return Doc.Margin(True) + 14 * lines
         End Function
 #End Region
 
@@ -252,15 +252,14 @@ Namespace Microsoft.Office.Interop.Word
             If Not (TypeOf run Is W.Run OrElse TypeOf run Is M.Run) Then Return node
             Dim children = run.ChildElements.ToList()
             Dim idx As Integer = children.IndexOf(node)
-            Dim before As Boolean = children.Take(idx).Any(Function(c) Not (TypeOf c Is W.RunProperties OrElse TypeOf c Is M.RunProperties))
+            Dim before As Boolean = children.Take(idx).Any(Function(c) Not IsRunProperties(c))
             If a.Offset = 0 AndAlso Not before Then Return run
             Dim second As OpenXmlElement = run.CloneNode(True)
             Dim secondChildren = second.ChildElements.ToList()
             For i As Integer = 0 To children.Count - 1
-                Dim isProps = TypeOf children(i) Is W.RunProperties OrElse TypeOf children(i) Is M.RunProperties
                 If i > idx OrElse (i = idx AndAlso a.Offset = 0) Then
                     children(i).Remove()
-                ElseIf i < idx AndAlso Not isProps Then
+                ElseIf i < idx AndAlso Not IsRunProperties(children(i)) Then
                     secondChildren(i).Remove()
                 End If
             Next
@@ -272,6 +271,16 @@ Namespace Microsoft.Office.Interop.Word
             run.InsertAfterSelf(second)
             Return second
         End Function
+
+        Private Shared Function IsRunProperties(el As OpenXmlElement) As Boolean
+            Return TypeOf el Is W.RunProperties OrElse TypeOf el Is M.RunProperties
+        End Function
+
+        ''' <summary>Removes a run that holds nothing but its properties.</summary>
+        Public Shared Sub RemoveIfEmpty(run As OpenXmlElement)
+            If run IsNot Nothing AndAlso run.Parent IsNot Nothing AndAlso (TypeOf run Is W.Run OrElse TypeOf run Is M.Run) _
+               AndAlso run.ChildElements.All(AddressOf IsRunProperties) Then run.Remove()
+        End Sub
 
         Private Shared Sub SetText(node As OpenXmlElement, value As String)
             Dim leaf = CType(node, OpenXmlLeafTextElement)
@@ -298,7 +307,6 @@ Namespace Microsoft.Office.Interop.Word
             Else
                 Dim target As OpenXmlElement = SplitBefore(a)
                 ' climb out of containers (an equation, a field) that begin at this character
-                Build()
                 Dim p As Integer
                 While target.Parent IsNot Nothing AndAlso Not (TypeOf target.Parent Is W.Paragraph) _
                       AndAlso starts.TryGetValue(target.Parent, p) AndAlso p = pos
@@ -321,8 +329,7 @@ Namespace Microsoft.Office.Interop.Word
                 Else
                     a.Node.Remove()
                 End If
-                If run IsNot Nothing AndAlso run.Parent IsNot Nothing AndAlso (TypeOf run Is W.Run OrElse TypeOf run Is M.Run) _
-                   AndAlso Not run.ChildElements.Any(Function(c) Not (TypeOf c Is W.RunProperties OrElse TypeOf c Is M.RunProperties)) Then run.Remove()
+                RemoveIfEmpty(run)
                 removed += 1
             Next
             Invalidate()

@@ -257,13 +257,13 @@ Namespace Microsoft.Office.Interop.Word
             stateMap(el)(key) = value
         End Sub
 
-        Friend ReadOnly Property TopMargin As Single
-            Get
-                Dim m = Pkg.MainDocumentPart.Document.Body.Descendants(Of W.PageMargin)().LastOrDefault()
-                If m Is Nothing OrElse m.Top Is Nothing Then Return 72
-                Return CSng(m.Top.Value / 20.0)
-            End Get
-        End Property
+        ''' <summary>The page margins (w:pgMar) of the last section, in points; 72 where unset.</summary>
+        Friend Function Margin(top As Boolean) As Single
+            Dim m = Pkg.MainDocumentPart.Document.Body.Descendants(Of W.PageMargin)().LastOrDefault()
+            Dim twips As Object = If(top, CObj(m?.Top?.Value), m?.Left?.Value)
+            If twips Is Nothing Then Return 72
+            Return CSng(CDbl(twips) / 20.0)
+        End Function
 
         Friend Sub Check()
             If closed Then Throw New COMException("The document has been closed")
@@ -528,9 +528,7 @@ Namespace Microsoft.Office.Interop.Word
         Public Sub GetPoint(ByRef ScreenPixelsLeft As Integer, ByRef ScreenPixelsTop As Integer, ByRef ScreenPixelsWidth As Integer,
                             ByRef ScreenPixelsHeight As Integer, obj As Object)
             Dim r As Range = CType(obj, Range)
-            Dim margin = doc.Pkg.MainDocumentPart.Document.Body.Descendants(Of W.PageMargin)().LastOrDefault()
-            Dim left As Single = If(margin?.Left Is Nothing, 72, CSng(margin.Left.Value / 20.0))
-            ScreenPixelsLeft = CInt(left * 96 / 72)
+            ScreenPixelsLeft = CInt(doc.Margin(False) * 96 / 72)
             ScreenPixelsTop = CInt(r.Story.VerticalPosition(r.Start) * 96 / 72)
             ScreenPixelsWidth = CInt(6 * (r.End - r.Start) * 96 / 72)
             ScreenPixelsHeight = CInt(14 * 96 / 72)

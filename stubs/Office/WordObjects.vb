@@ -643,7 +643,7 @@ Namespace Microsoft.Office.Interop.Word
             Story.Doc.NoteStory(TypeOf Me Is Footnote, Id)?.Root.Remove()
             Dim run = El.Parent
             El.Remove()
-            If TypeOf run Is W.Run AndAlso Not run.ChildElements.Any(Function(c) Not (TypeOf c Is W.RunProperties)) Then run.Remove()
+            Story.RemoveIfEmpty(run)
             Story.Invalidate()
             Story.Shift(p, -1, Nothing)
         End Sub
