@@ -12,11 +12,6 @@ Public Class CapturingTests
         Return names
     End Function
 
-    Private Shared Function FrameHeight(file As String) As Integer
-        Dim bytes = IO.File.ReadAllBytes(file)
-        Return CInt((BitConverter.ToInt32(bytes, 36) - BitConverter.ToInt32(bytes, 28)) * 72 / 2540.0)
-    End Function
-
     <Fact>
     Public Sub SetBookmarkTagsEachObjectAndReplacesEarlierTags()
         Dim dir = NewFolder()

@@ -19,14 +19,28 @@ Public Module Support
 
     ''' <summary>Runner.Main with the arguments; gives its exit code and what it wrote.</summary>
     Public Function Run(ParamArray args() As String) As (Code As Integer, Output As String)
+        Dim code As Integer
+        Dim output As String = Captured(Sub() code = il_gw3.Runner.Main(args))
+        Return (code, output)
+    End Function
+
+    ''' <summary>What the action writes to the console.</summary>
+    Public Function Captured(action As Action) As String
         Dim saved = Console.Out
         Dim buffer As New StringWriter
         Console.SetOut(buffer)
         Try
-            Return (il_gw3.Runner.Main(args), buffer.ToString())
+            action()
         Finally
             Console.SetOut(saved)
         End Try
+        Return buffer.ToString()
+    End Function
+
+    ''' <summary>The height in points of a metafile's frame.</summary>
+    Public Function FrameHeight(file As String) As Integer
+        Dim bytes = IO.File.ReadAllBytes(file)
+        Return CInt((BitConverter.ToInt32(bytes, 36) - BitConverter.ToInt32(bytes, 28)) * 72 / 2540.0)
     End Function
 
     Public Function P(text As String, Optional extra As String = "") As String

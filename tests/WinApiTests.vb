@@ -2,18 +2,6 @@ Imports Word = Microsoft.Office.Interop.Word
 
 Public Class WinApiTests
 
-    Private Shared Function Captured(action As Action) As String
-        Dim saved = Console.Out
-        Dim buffer As New StringWriter
-        Console.SetOut(buffer)
-        Try
-            action()
-        Finally
-            Console.SetOut(saved)
-        End Try
-        Return buffer.ToString()
-    End Function
-
     <Fact>
     Public Sub ClipboardAndSelectionReachTheirFiles()
         Dim dir = NewFolder()

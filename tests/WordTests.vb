@@ -19,11 +19,6 @@ Public Class WordTests
         Return Directory.GetFiles(dir, pattern).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
     End Function
 
-    Private Shared Function FrameHeight(file As String) As Integer
-        Dim bytes = IO.File.ReadAllBytes(file)
-        Return CInt((BitConverter.ToInt32(bytes, 36) - BitConverter.ToInt32(bytes, 28)) * 72 / 2540.0)
-    End Function
-
     Private Shared Function Saved(Of T)(file As String, read As Func(Of MainDocumentPart, T)) As T
         Using doc = WordprocessingDocument.Open(file, False)
             Return read(doc.MainDocumentPart)
