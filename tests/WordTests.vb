@@ -1,6 +1,7 @@
 Imports System.Xml.Linq
 Imports DocumentFormat.OpenXml.Packaging
 Imports W = DocumentFormat.OpenXml.Wordprocessing
+Imports WP = DocumentFormat.OpenXml.Drawing.Wordprocessing
 
 ''' <summary>A macro for the add-in test: this assembly is the add-in.</summary>
 Public Class MacroHost
@@ -52,12 +53,14 @@ Public Class WordTests
         Assert.All(all, Sub(p) Assert.Equal("1", p.Attribute("page").Value))
     End Sub
 
+    ''' <summary>The hash of "secret" by ECMA-376 Part 1, 17.15.1.29, computed outside the stand-in;
+    ''' without w:enforcement the protection is enforced.</summary>
     <Fact>
     Public Sub ProtectedDocumentNeedsTheRightPassword()
         Dim dir = NewFolder()
         WriteDocx(dir & "p.docx", P("x"), New Dictionary(Of String, String) From {{"settings",
-            "<w:documentProtection w:edit=""readOnly"" w:enforcement=""1"" w:algorithmName=""SHA-512"" w:spinCount=""10"" w:saltValue=""AAECAwQFBgcICQoLDA0ODw=="" " &
-            "w:hashValue=""yMI1XesEtBgSmRnLoB2jc5+tXNv4DT6p3eG2SBNFdzuIAOu9JFGk/mIGIHpW7grFoYx9JPDXL53wtdix7/E+6g==""/>"}})
+            "<w:documentProtection w:edit=""readOnly"" w:algorithmName=""SHA-512"" w:spinCount=""10"" w:saltValue=""AAECAwQFBgcICQoLDA0ODw=="" " &
+            "w:hashValue=""CoBj8C4LJFOzosCJXdhEU4RdNsPlIhFCwkr+U7x3wbUjL+uH1qt3FIP83qh0VJlKuokE7RJwMheXqYN4Yc1sdQ==""/>"}})
         Dim right = Word(dir & "p.docx", "-p", "password", "secret")
         Assert.Contains("successfully removed with password", right.Output)
         Dim wrong = Word(dir & "p.docx", "-p", "password", "wrong")
@@ -97,6 +100,12 @@ Public Class WordTests
         Assert.DoesNotContain("ilgw_RENDERPAGEBRK_1", names)
         Word(doc, "-c", "markpages", "-p", "includefirstpage", "true", "-c", "saveas", "-p", "filename", dir & "m1.docx")
         Assert.Contains("ilgw_RENDERPAGEBRK_1", BookmarkNames(dir & "m1.docx"))
+
+        ' Word marks a page that a break or pageBreakBefore begins with a lastRenderedPageBreak too
+        WriteDocx(dir & "three.docx", P("one") & "<w:p><w:r><w:br w:type=""page""/></w:r><w:r><w:lastRenderedPageBreak/><w:t>two</w:t></w:r></w:p>" &
+                  P("three", "<w:pPr><w:pageBreakBefore/></w:pPr><w:r><w:lastRenderedPageBreak/></w:r>") & P("still three", "<w:pPr><w:pageBreakBefore w:val=""0""/></w:pPr>"))
+        Word(dir & "three.docx", "-c", "markpages", "-c", "saveas", "-p", "filename", dir & "m3.docx")
+        Assert.Equal({"ilgw_RENDERPAGEBRK_2", "ilgw_RENDERPAGEBRK_3"}, BookmarkNames(dir & "m3.docx").Where(Function(n) n.Contains("PAGEBRK")).OrderBy(Function(n) n))
     End Sub
 
     <Fact>
@@ -122,9 +131,10 @@ Public Class WordTests
         Assert.Equal(70, FrameHeight(clip & "ilgw_CAPTURE_TABLE_0p1_x1.emf"))
 
         Dim pasted = NewFolder()
-        Word(doc, "-c", "capture", "-p", "types", "table", "-p", "employcopypasteforcapturing", "true", "-p", "externalpath", pasted, "-c", "saveas", "-p", "filename", pasted & "p.docx")
+        Word(doc, "-c", "capture", "-p", "types", "table", "inlineshape", "-p", "employcopypasteforcapturing", "true", "-p", "externalpath", pasted, "-c", "saveas", "-p", "filename", pasted & "p.docx")
         Assert.Equal(35, FrameHeight(pasted & "ilgw_CAPTURE_TABLE_0p1_x2.emf"))
-        Assert.Equal(3, Saved(pasted & "p.docx", Function(m) m.Document.Descendants(Of W.Drawing)().Count()))
+        ' the temporary pictures went to the main text and are gone; the text box keeps its own (p3)
+        Assert.Equal({"p1", "box", "p3"}, Saved(pasted & "p.docx", Function(m) m.Document.Descendants(Of WP.DocProperties)().Select(Function(d) d.Name.Value).ToArray()))
 
         Dim replaced = NewFolder()
         Word(doc, "-c", "capture", "-p", "types", "inlineshape", "-p", "within", "body", "-p", "replacesourcewithcapture", "true", "-p", "externalpath", replaced, "-c", "saveas", "-p", "filename", replaced & "r.docx")
@@ -137,9 +147,10 @@ Public Class WordTests
         Dim dir = NewFolder()
         WriteDocx(dir & "f.docx", "<w:p><w:r><w:t xml:space=""preserve"">keep </w:t></w:r><w:ins w:id=""1"" w:author=""a""><w:r><w:t>added</w:t></w:r></w:ins>" &
                   "<w:del w:id=""2"" w:author=""a""><w:r><w:delText>removed</w:delText></w:r></w:del></w:p>" &
-                  "<w:p><w:fldSimple w:instr="" PAGE ""><w:r><w:t>7</w:t></w:r></w:fldSimple><w:fldSimple w:instr="" SEQ Figure ""><w:r><w:t>3</w:t></w:r></w:fldSimple></w:p>")
+                  "<w:p><w:fldSimple w:instr="" PAGE ""><w:r><w:t>7</w:t></w:r></w:fldSimple><w:fldSimple w:instr="" SEQ Figure ""><w:r><w:t>3</w:t></w:r></w:fldSimple>" &
+                  "<w:fldSimple w:instr="" XE entry ""/><w:fldSimple w:instr="" TC heading ""/></w:p>")
         Dim r = Word(dir & "f.docx", "-c", "saveas", "-p", "filename", dir & "before.txt", "-p", "format", "2", "-c", "acceptchanges",
-                     "-c", "trackchanges", "-p", "revisions", "true", "-c", "unlinkfields", "-p", "types", "page", "-c", "saveas", "-p", "filename", dir & "a.docx",
+                     "-c", "trackchanges", "-p", "revisions", "true", "-c", "unlinkfields", "-p", "types", "page", "indexentry", "tocentry", "-c", "saveas", "-p", "filename", dir & "a.docx",
                      "-c", "unlinksequencefields", "-c", "saveas", "-p", "filename", dir & "b.docx", "-c", "saveas", "-p", "filename", dir & "after.txt", "-p", "format", "7")
         Assert.Equal(101, r.Code)
         Assert.Contains("removed", IO.File.ReadAllText(dir & "before.txt"))

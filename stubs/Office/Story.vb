@@ -88,12 +88,12 @@ Namespace Microsoft.Office.Interop.Word
                 Dim br As W.Break = CType(el, W.Break)
                 If br.Type IsNot Nothing AndAlso br.Type.Value = W.BreakValues.Page Then
                     Add(Chr(12), el)
-                    pageStartList.Add(atomList.Count)
+                    StartPage()
                 Else
                     Add(Chr(11), el)
                 End If
             ElseIf TypeOf el Is W.LastRenderedPageBreak Then
-                pageStartList.Add(atomList.Count)
+                StartPage()
             ElseIf TypeOf el Is W.Drawing Then
                 ' An inline picture is one character; an anchored shape is a point, and the text
                 ' box it may hold is a story of its own.
@@ -125,7 +125,7 @@ Namespace Microsoft.Office.Interop.Word
                 If choice IsNot Nothing Then Walk(choice)
             ElseIf TypeOf el Is W.Paragraph Then
                 Dim pPr = CType(el, W.Paragraph).ParagraphProperties
-                If pPr IsNot Nothing AndAlso pPr.PageBreakBefore IsNot Nothing Then pageStartList.Add(atomList.Count)
+                If pPr?.PageBreakBefore IsNot Nothing AndAlso (pPr.PageBreakBefore.Val Is Nothing OrElse pPr.PageBreakBefore.Val.Value) Then StartPage()
                 WalkChildren(el)
                 ' the last paragraph of a cell ends with the cell's mark
                 If TypeOf el.Parent Is W.TableCell AndAlso el.ElementsAfter().OfType(Of W.Paragraph)().Count() = 0 Then
@@ -140,6 +140,13 @@ Namespace Microsoft.Office.Interop.Word
                 WalkChildren(el)
             End If
             ends(el) = atomList.Count
+        End Sub
+
+        ''' <summary>A page starts at the next character, unless a page already starts there (page 1
+        ''' starts at 0): Word marks a page that a break begins with a lastRenderedPageBreak too.</summary>
+        Private Sub StartPage()
+            Dim pos As Integer = atomList.Count
+            If pos > If(pageStartList.Count = 0, 0, pageStartList.Last()) Then pageStartList.Add(pos)
         End Sub
 
         Private Sub WalkChildren(el As OpenXmlElement)

@@ -428,7 +428,8 @@ Namespace Microsoft.Office.Interop.Word
 #Region "protection"
         Private Function Protection() As W.DocumentProtection
             Dim p = Pkg.MainDocumentPart.DocumentSettingsPart?.Settings?.GetFirstChild(Of W.DocumentProtection)()
-            If p Is Nothing OrElse p.Enforcement Is Nothing OrElse Not p.Enforcement.Value Then Return Nothing
+            ' without w:enforcement the protection is enforced, as Word reads it
+            If p Is Nothing OrElse (p.Enforcement IsNot Nothing AndAlso Not p.Enforcement.Value) Then Return Nothing
             Return p
         End Function
 
@@ -447,7 +448,8 @@ Namespace Microsoft.Office.Interop.Word
         End Property
 
         ''' <summary>Without a stored hash no password is needed. With one, the password must give
-        ''' it: H(salt + UTF-16 password), then spinCount times H(iterator + hash).</summary>
+        ''' it: H(salt + UTF-16 password), then spinCount times H(hash + iterator), the iterator 4
+        ''' bytes little-endian (ECMA-376 Part 1, 17.15.1.29).</summary>
         Public Sub Unprotect(Optional Password As Object = Nothing)
             Check()
             Dim p = Protection()
@@ -460,7 +462,7 @@ Namespace Microsoft.Office.Interop.Word
                 Dim h = algo.ComputeHash(salt.Concat(System.Text.Encoding.Unicode.GetBytes(CStr(Password))).ToArray())
                 Dim spin As Integer = CInt(If(p.SpinCount?.Value, If(p.CryptographicSpinCount?.Value, 0UI)))
                 For i As Integer = 0 To spin - 1
-                    h = algo.ComputeHash(BitConverter.GetBytes(i).Concat(h).ToArray())
+                    h = algo.ComputeHash(h.Concat(BitConverter.GetBytes(i)).ToArray())
                 Next
                 If Convert.ToBase64String(h) <> hash Then Throw New COMException("The password is incorrect")
             End If
@@ -515,12 +517,13 @@ Namespace Microsoft.Office.Interop.Word
 
     Public Class Window
         Private ReadOnly doc As Document
-        Public ReadOnly Property View As New View
+        Public ReadOnly Property View As View
         Public ReadOnly Property Selection As Selection
 
         Friend Sub New(doc As Document)
             Me.doc = doc
             Selection = New Selection(doc)
+            View = New View(Me)
         End Sub
 
         ''' <summary>The layout of a range in pixels (96 per inch): its vertical position, six points
@@ -539,6 +542,11 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class View
+        Private ReadOnly win As Window
+        Private seek As WdSeekView
+        Friend Sub New(win As Window)
+            Me.win = win
+        End Sub
         Public Property ReadingLayout As Boolean
         Public Property Draft As Boolean
         Public Property Panning As Boolean
@@ -547,7 +555,17 @@ Namespace Microsoft.Office.Interop.Word
         Public Property ShowHyphens As Boolean
         Public Property ShowPicturePlaceHolders As Boolean
         Public Property Type As WdViewType = WdViewType.wdPrintView
+        ''' <summary>wdSeekMainDocument puts a selection that is in another story at the start of the
+        ''' main text.</summary>
         Public Property SeekView As WdSeekView
+            Get
+                Return seek
+            End Get
+            Set(value As WdSeekView)
+                seek = value
+                If value = WdSeekView.wdSeekMainDocument Then win.Selection.SeekMain()
+            End Set
+        End Property
         Public Property SplitSpecial As WdSpecialPane
     End Class
 

@@ -506,13 +506,16 @@ Namespace Microsoft.Office.Interop.Word
                 Return If(TypeOf El Is W.SimpleField, Story.StartOf(El), Complex.Start)
             End Get
         End Property
-        ''' <summary>From the first word of the instruction: SEQ is wdFieldSequence, "=" an
-        ''' expression, else wdField + the word; wdFieldEmpty when none fits.</summary>
+        ''' <summary>From the first word of the instruction: SEQ is wdFieldSequence, XE
+        ''' wdFieldIndexEntry, TC wdFieldTOCEntry, "=" an expression, else wdField + the word;
+        ''' wdFieldEmpty when none fits.</summary>
         Public ReadOnly Property Type As WdFieldType
             Get
                 Dim instr As String = If(TypeOf El Is W.SimpleField, CType(El, W.SimpleField).Instruction?.Value, Complex.Instr)
                 Dim word As String = If(instr, "").Trim().Split(" "c)(0).ToUpperInvariant()
                 If word = "SEQ" Then Return WdFieldType.wdFieldSequence
+                If word = "XE" Then Return WdFieldType.wdFieldIndexEntry
+                If word = "TC" Then Return WdFieldType.wdFieldTOCEntry
                 If word.StartsWith("=") Then Return WdFieldType.wdFieldExpression
                 Dim t As WdFieldType
                 If word <> "" AndAlso [Enum].TryParse("wdField" & word, True, t) Then Return t

@@ -174,6 +174,10 @@ Namespace Microsoft.Office.Interop.Word
             shape = selectedShape
         End Sub
 
+        Friend Sub SeekMain()
+            If rng.Story IsNot doc.Main Then SelectSpan(doc.Main, 0, 0, Nothing)
+        End Sub
+
         Public Property Start As Integer
             Get
                 Return rng.Start
