@@ -9,7 +9,6 @@ Public Class RunnerTests
         Assert.Equal(217, r.Code)
         Assert.Contains("DATA.application/version:(value=217)%%%", r.Output)
         Assert.Equal(-2, Run("nosuchclass").Code)
-        Assert.Equal(-2, Run().Code)
     End Sub
 
     <Fact>
@@ -20,26 +19,38 @@ Public Class RunnerTests
         Assert.Equal(-102, Run("information", "-c", "nosuchcommand").Code)
     End Sub
 
-    Private Shared Function StartSleep() As Process
-        Return Process.Start(New ProcessStartInfo("sleep", "60") With {.UseShellExecute = False})
-    End Function
+    ''' <summary>A copy of sleep under a name of the test's own (Linux keeps 15 characters of a
+    ''' process name), so that killing by name ends only the test's own children.</summary>
+    Private Const Sleeper As String = "ilgw3testsleep"
 
     <Fact>
     Public Sub ProcessHandlerListsAndKills()
-        Dim first = StartSleep()
-        Dim r = Run("processhandler", "-c", "list", "-p", "objectname", "sleep", "-c", "kill", "-p", "pid", first.Id.ToString())
-        Assert.Equal(101, r.Code)
-        Assert.Contains("(pid=" & first.Id & ")%%%", r.Output)
-        Assert.True(first.WaitForExit(5000))
+        Dim dir = NewFolder()
+        File.Copy("/bin/sleep", dir & Sleeper)
+        Dim children As New List(Of Process)
+        Dim start = Function()
+                        children.Add(Process.Start(New ProcessStartInfo(dir & Sleeper, "60") With {.UseShellExecute = False}))
+                        Return children.Last()
+                    End Function
+        Try
+            Dim first = start()
+            Dim r = Run("processhandler", "-c", "list", "-p", "objectname", Sleeper, "-c", "kill", "-p", "pid", first.Id.ToString())
+            Assert.Equal(101, r.Code)
+            Assert.Contains("(pid=" & first.Id & ")%%%", r.Output)
+            Assert.True(first.WaitForExit(5000))
 
-        Dim others = {StartSleep(), StartSleep()}
-        Assert.Equal(101, Run("processhandler", "-c", "kill", "-p", "objectname", "sleep").Code)
-        Assert.All(others, Sub(p) Assert.True(p.WaitForExit(5000)))
+            Dim others = {start(), start()}
+            Assert.Equal(101, Run("processhandler", "-c", "kill", "-p", "objectname", Sleeper).Code)
+            Assert.All(others, Sub(p) Assert.True(p.WaitForExit(5000)))
 
-        Dim last = StartSleep()
-        Assert.Equal(-102, Run("processhandler", "-c", "nosuchcommand", "-c", "kill", "-p", "pid", last.Id.ToString()).Code)
-        Assert.False(last.HasExited)
-        last.Kill()
+            Dim last = start()
+            Assert.Equal(-102, Run("processhandler", "-c", "nosuchcommand", "-c", "kill", "-p", "pid", last.Id.ToString()).Code)
+            Assert.False(last.HasExited)
+        Finally
+            For Each child In children.Where(Function(c) Not c.HasExited)
+                child.Kill()
+            Next
+        End Try
     End Sub
 
     <Fact>

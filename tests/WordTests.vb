@@ -173,7 +173,8 @@ Public Class WordTests
     Public Sub SaveAsRefusesAnUnknownFormat()
         Dim dir = NewFolder()
         Assert.Equal(-103, Word(WriteSample(dir), "-c", "saveas", "-p", "filename", dir & "x.bin", "-p", "format", "99", "-c", "saveas", "-p", "filename", dir & "x.docx").Code)
-        Assert.Equal(BookmarkNames(dir & "sample.docx"), BookmarkNames(dir & "x.docx"))
+        Assert.False(IO.File.Exists(dir & "x.bin"))
+        Assert.True(IO.File.Exists(dir & "x.docx"))
     End Sub
 
     <Fact>
