@@ -9,8 +9,7 @@ Namespace ADODB
         Private buffer As MemoryStream
         Public Property Type As Integer = 2
 
-        Public Sub Open(Optional Source As Object = Nothing, Optional Mode As Object = Nothing, Optional Options As Object = Nothing,
-                        Optional UserName As Object = Nothing, Optional Password As Object = Nothing)
+        Public Sub Open()
             buffer = New MemoryStream
         End Sub
 
@@ -19,9 +18,9 @@ Namespace ADODB
             Me.buffer.Write(bytes, 0, bytes.Length)
         End Sub
 
-        ''' <summary>Refuses an existing file unless Options is 2 (adSaveCreateOverWrite).</summary>
-        Public Sub SaveToFile(FileName As String, Optional Options As Integer = 1)
-            If File.Exists(FileName) AndAlso Options <> 2 Then Throw New COMException("Write to file failed.")
+        ''' <summary>Refuses an existing file, as ADODB does by default (adSaveCreateNotExist).</summary>
+        Public Sub SaveToFile(FileName As String)
+            If File.Exists(FileName) Then Throw New COMException("Write to file failed.")
             File.WriteAllBytes(FileName, buffer.ToArray())
         End Sub
 

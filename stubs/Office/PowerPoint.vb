@@ -13,22 +13,14 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Enum
     Public Enum PpPasteDataType
         ppPasteDefault = 0
-        ppPasteBitmap = 1
         ppPasteEnhancedMetafile = 2
     End Enum
     Public Enum PpShapeFormat
-        ppShapeFormatGIF = 0
-        ppShapeFormatJPG = 1
         ppShapeFormatPNG = 2
-        ppShapeFormatBMP = 3
         ppShapeFormatWMF = 4
-        ppShapeFormatEMF = 5
     End Enum
     Public Enum PpExportMode
         ppRelativeToSlide = 1
-        ppClipRelativeToSlide = 2
-        ppScaleToFit = 3
-        ppScaleXY = 4
     End Enum
 
     Public Class Application
@@ -96,9 +88,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
             Me.owner = owner
         End Sub
         ''' <summary>Takes the clipboard's metafile as a picture sized by its frame.</summary>
-        Public Function PasteSpecial(Optional DataType As PpPasteDataType = PpPasteDataType.ppPasteDefault, Optional DisplayAsIcon As MsoTriState = MsoTriState.msoFalse,
-                                     Optional IconFileName As String = "", Optional IconIndex As Integer = 0, Optional IconLabel As String = "",
-                                     Optional Link As MsoTriState = MsoTriState.msoFalse) As ShapeRange
+        Public Function PasteSpecial(Optional DataType As PpPasteDataType = PpPasteDataType.ppPasteDefault, Optional DisplayAsIcon As MsoTriState = MsoTriState.msoFalse) As ShapeRange
             owner.Check()
             Dim bytes As Byte() = Clipboard.GetMetafile()
             If bytes Is Nothing Then Throw New COMException("The clipboard holds no picture")
@@ -128,8 +118,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
     Public Class PictureFormat
         Public Property CropTop As Single
         Public Property CropRight As Single
-        Public Property CropBottom As Single
-        Public Property CropLeft As Single
     End Class
 
     Public Class Shape
@@ -172,7 +160,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
                           Optional ExportMode As PpExportMode = PpExportMode.ppRelativeToSlide)
             If Not owner.Items.Contains(Me) Then Throw New COMException("The shape has been deleted")
             Select Case Filter
-                Case PpShapeFormat.ppShapeFormatWMF, PpShapeFormat.ppShapeFormatEMF
+                Case PpShapeFormat.ppShapeFormatWMF
                     File.WriteAllBytes(PathName, metafileBytes)
                 Case PpShapeFormat.ppShapeFormatPNG
                     Using bmp As New Bitmap(Math.Max(1, CInt(w)), Math.Max(1, CInt(h))), fs = File.Create(PathName)

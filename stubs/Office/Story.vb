@@ -11,7 +11,6 @@ Namespace Microsoft.Office.Interop.Word
 
     ''' <summary>One character of a story and the XML node that holds it.</summary>
     Friend Class Atom
-        Public Ch As Char
         Public Node As OpenXmlElement
         Public Offset As Integer
     End Class
@@ -67,7 +66,7 @@ Namespace Microsoft.Office.Interop.Word
 
         Private Sub Add(ch As Char, node As OpenXmlElement, Optional offset As Integer = 0)
             textBuf.Append(ch)
-            atomList.Add(New Atom With {.Ch = ch, .Node = node, .Offset = offset})
+            atomList.Add(New Atom With {.Node = node, .Offset = offset})
         End Sub
 
         Private Sub Walk(el As OpenXmlElement)

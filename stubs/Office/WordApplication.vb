@@ -16,8 +16,6 @@ Namespace Microsoft.Office.Interop.Word
     Public Class Coll(Of T)
         Implements IEnumerable
         Friend ReadOnly Items As New List(Of T)
-        Friend Sub New()
-        End Sub
         Friend Sub New(items As IEnumerable(Of T))
             Me.Items.AddRange(items)
         End Sub
@@ -95,7 +93,7 @@ Namespace Microsoft.Office.Interop.Word
             Throw New COMException("Unable to run the macro """ & MacroName & """")
         End Function
 
-        Public Sub Quit(Optional SaveChanges As Object = Nothing, Optional OriginalFormat As Object = Nothing, Optional RouteDocument As Object = Nothing)
+        Public Sub Quit(Optional SaveChanges As Object = Nothing)
             Check()
             For Each d In Docs.ToList()
                 d.Close()
@@ -133,7 +131,7 @@ Namespace Microsoft.Office.Interop.Word
             Me.app = app
         End Sub
         ''' <summary>Loads the .NET assembly at the path as an add-in.</summary>
-        Public Function Add(FileName As String, Optional Install As Object = Nothing) As Object
+        Public Function Add(FileName As String) As Object
             Dim asm As Assembly = Assembly.LoadFrom(FileName)
             app.Loaded.Add(asm)
             Return asm
@@ -147,12 +145,7 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         Public Function Open(FileName As Object, Optional ConfirmConversions As Object = Nothing, Optional [ReadOnly] As Object = Nothing,
-                             Optional AddToRecentFiles As Object = Nothing, Optional PasswordDocument As Object = Nothing,
-                             Optional PasswordTemplate As Object = Nothing, Optional Revert As Object = Nothing,
-                             Optional WritePasswordDocument As Object = Nothing, Optional WritePasswordTemplate As Object = Nothing,
-                             Optional Format As Object = Nothing, Optional Encoding As Object = Nothing, Optional Visible As Object = Nothing,
-                             Optional OpenAndRepair As Object = Nothing, Optional DocumentDirection As Object = Nothing,
-                             Optional NoEncodingDialog As Object = Nothing, Optional XMLTransform As Object = Nothing) As Document
+                             Optional AddToRecentFiles As Object = Nothing) As Document
             Dim d As New Document(app, CStr(FileName))
             app.Docs.Add(d)
             Return d
@@ -164,7 +157,7 @@ Namespace Microsoft.Office.Interop.Word
                              Optional WritePasswordDocument As Object = Nothing, Optional WritePasswordTemplate As Object = Nothing,
                              Optional Format As Object = Nothing, Optional Encoding As Object = Nothing, Optional Visible As Object = Nothing,
                              Optional OpenAndRepair As Object = Nothing, Optional DocumentDirection As Object = Nothing,
-                             Optional NoEncodingDialog As Object = Nothing, Optional XMLTransform As Object = Nothing) As Document
+                             Optional NoEncodingDialog As Object = Nothing) As Document
             Return Open(FileName)
         End Function
     End Class
@@ -278,12 +271,12 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
-        Public Function Range(Optional Start As Object = Nothing, Optional [End] As Object = Nothing) As Range
+        Public Function Range() As Range
             Dim s As Story = Main
-            Return New Range(s, If(Start Is Nothing, 0, CInt(Start)), If([End] Is Nothing, s.Length, CInt([End])))
+            Return New Range(s, 0, s.Length)
         End Function
 
-        Public ReadOnly Property Paragraphs As Paragraphs
+        Public ReadOnly Property Paragraphs As Coll(Of Paragraph)
             Get
                 Return Range().Paragraphs
             End Get
@@ -308,29 +301,29 @@ Namespace Microsoft.Office.Interop.Word
                 Return New Shapes(Range().ShapeRange.Items)
             End Get
         End Property
-        Public ReadOnly Property Footnotes As Footnotes
+        Public ReadOnly Property Footnotes As Coll(Of Footnote)
             Get
                 Return Range().Footnotes
             End Get
         End Property
-        Public ReadOnly Property Endnotes As Endnotes
+        Public ReadOnly Property Endnotes As Coll(Of Endnote)
             Get
                 Return Range().Endnotes
             End Get
         End Property
 
-        Public ReadOnly Property Sections As Sections
+        Public ReadOnly Property Sections As Coll(Of Section)
             Get
-                Return New Sections(Main.Elements(Of W.SectionProperties)().Select(Function(s) New Section(Me, s)))
+                Return New Coll(Of Section)(Main.Elements(Of W.SectionProperties)().Select(Function(s) New Section(Me, s)))
             End Get
         End Property
 
-        Public ReadOnly Property Comments As Comments
+        Public ReadOnly Property Comments As Coll(Of Comment)
             Get
                 Check()
                 Dim cp = Pkg.MainDocumentPart.WordprocessingCommentsPart
-                If cp Is Nothing Then Return New Comments(New Comment() {})
-                Return New Comments(cp.Comments.Elements(Of W.Comment)().Select(Function(c) New Comment(StoryFor(c, cp))))
+                If cp Is Nothing Then Return New Coll(Of Comment)(New Comment() {})
+                Return New Coll(Of Comment)(cp.Comments.Elements(Of W.Comment)().Select(Function(c) New Comment(StoryFor(c, cp))))
             End Get
         End Property
 
@@ -474,7 +467,7 @@ Namespace Microsoft.Office.Interop.Word
         Public Sub SaveAs(Optional FileName As Object = Nothing, Optional FileFormat As Object = Nothing, Optional LockComments As Object = Nothing,
                           Optional Password As Object = Nothing, Optional AddToRecentFiles As Object = Nothing, Optional WritePassword As Object = Nothing,
                           Optional ReadOnlyRecommended As Object = Nothing, Optional EmbedTrueTypeFonts As Object = Nothing,
-                          Optional SaveNativePictureFormat As Object = Nothing, Optional SaveFormsData As Object = Nothing)
+                          Optional SaveNativePictureFormat As Object = Nothing)
             Check()
             Dim format As Integer = If(FileFormat Is Nothing, 16, CInt(FileFormat))
             Dim path As String = CStr(FileName)
@@ -491,7 +484,7 @@ Namespace Microsoft.Office.Interop.Word
             End Select
         End Sub
 
-        Public Sub Close(Optional SaveChanges As Object = Nothing, Optional OriginalFormat As Object = Nothing, Optional RouteDocument As Object = Nothing)
+        Public Sub Close(Optional SaveChanges As Object = Nothing)
             Check()
             closed = True
             App.Docs.Remove(Me)
@@ -537,7 +530,7 @@ Namespace Microsoft.Office.Interop.Word
             ScreenPixelsHeight = CInt(14 * 96 / 72)
         End Sub
 
-        Public Sub ScrollIntoView(obj As Object, Optional Start As Object = Nothing)
+        Public Sub ScrollIntoView(obj As Object)
         End Sub
     End Class
 

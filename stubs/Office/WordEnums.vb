@@ -5,20 +5,16 @@ Namespace Microsoft.Office.Core
     Public Enum MsoTriState
         msoTrue = -1
         msoFalse = 0
-        msoCTrue = 1
     End Enum
     Public Enum MsoShapeType
-        msoAutoShape = 1
         msoPicture = 13
         msoTextBox = 17
     End Enum
     Public Enum MsoAutomationSecurity
-        msoAutomationSecurityLow = 1
         msoAutomationSecurityByUI = 2
         msoAutomationSecurityForceDisable = 3
     End Enum
     Public Enum MsoFileValidationMode
-        msoFileValidationDefault = 0
         msoFileValidationSkip = 1
     End Enum
 End Namespace
@@ -26,7 +22,6 @@ End Namespace
 Namespace Microsoft.Office.Interop.Word
     Public Enum WdInformation
         wdActiveEndPageNumber = 3
-        wdNumberOfPagesInDocument = 4
         wdVerticalPositionRelativeToPage = 6
     End Enum
     Public Enum WdCollapseDirection
@@ -34,14 +29,11 @@ Namespace Microsoft.Office.Interop.Word
         wdCollapseStart = 1
     End Enum
     Public Enum WdUnits
-        wdCharacter = 1
-        wdParagraph = 4
         wdStory = 6
         wdRow = 10
     End Enum
     Public Enum WdMovementType
         wdMove = 0
-        wdExtend = 1
     End Enum
     Public Enum WdGoToItem
         wdGoToPage = 1
@@ -50,8 +42,6 @@ Namespace Microsoft.Office.Interop.Word
         wdGoToFirst = 1
     End Enum
     Public Enum WdSaveOptions
-        wdPromptToSaveChanges = -2
-        wdSaveChanges = -1
         wdDoNotSaveChanges = 0
     End Enum
     Public Enum WdAlertLevel
@@ -65,14 +55,12 @@ Namespace Microsoft.Office.Interop.Word
         wdKeepSourceFormatting = 0
     End Enum
     Public Enum WdViewType
-        wdNormalView = 1
         wdPrintView = 3
     End Enum
     Public Enum WdSeekView
         wdSeekMainDocument = 0
     End Enum
     Public Enum WdSpecialPane
-        wdPaneNone = 0
         wdPaneComments = 15
     End Enum
     Public Enum WdProtectionType
@@ -83,18 +71,10 @@ Namespace Microsoft.Office.Interop.Word
         wdAllowOnlyReading = 3
     End Enum
     Public Enum WdWrapType
-        wdWrapSquare = 0
-        wdWrapTight = 1
-        wdWrapThrough = 2
-        wdWrapNone = 3
-        wdWrapTopBottom = 4
-        wdWrapBehind = 5
         wdWrapInline = 7
     End Enum
     Public Enum WdRowAlignment
         wdAlignRowLeft = 0
-        wdAlignRowCenter = 1
-        wdAlignRowRight = 2
     End Enum
     Public Enum WdPreferredWidthType
         wdPreferredWidthAuto = 1
@@ -111,7 +91,6 @@ Namespace Microsoft.Office.Interop.Word
     End Enum
     Public Enum WdOLEPlacement
         wdInLine = 0
-        wdFloatOverText = 1
     End Enum
     Public Enum WdReferenceType
         wdRefTypeFootnote = 3
@@ -128,7 +107,6 @@ Namespace Microsoft.Office.Interop.Word
         wdFormatDocumentDefault = 16
     End Enum
     Public Enum WdStyleType
-        wdStyleTypeParagraph = 1
         wdStyleTypeTable = 3
     End Enum
     Public Enum WdOMathType

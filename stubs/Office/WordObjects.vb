@@ -11,11 +11,6 @@ Imports Microsoft.Office.Core
 
 Namespace Microsoft.Office.Interop.Word
 
-    Public Class Paragraphs : Inherits Coll(Of Paragraph)
-        Friend Sub New(items As IEnumerable(Of Paragraph))
-            MyBase.New(items)
-        End Sub
-    End Class
     Public Class Tables : Inherits Coll(Of Table)
         Friend Sub New(items As IEnumerable(Of Table))
             MyBase.New(items)
@@ -38,36 +33,6 @@ Namespace Microsoft.Office.Interop.Word
     End Class
     Public Class OMaths : Inherits Coll(Of OMath)
         Friend Sub New(items As IEnumerable(Of OMath))
-            MyBase.New(items)
-        End Sub
-    End Class
-    Public Class Fields : Inherits Coll(Of Field)
-        Friend Sub New(items As IEnumerable(Of Field))
-            MyBase.New(items)
-        End Sub
-    End Class
-    Public Class Footnotes : Inherits Coll(Of Footnote)
-        Friend Sub New(items As IEnumerable(Of Footnote))
-            MyBase.New(items)
-        End Sub
-    End Class
-    Public Class Endnotes : Inherits Coll(Of Endnote)
-        Friend Sub New(items As IEnumerable(Of Endnote))
-            MyBase.New(items)
-        End Sub
-    End Class
-    Public Class Comments : Inherits Coll(Of Comment)
-        Friend Sub New(items As IEnumerable(Of Comment))
-            MyBase.New(items)
-        End Sub
-    End Class
-    Public Class Sections : Inherits Coll(Of Section)
-        Friend Sub New(items As IEnumerable(Of Section))
-            MyBase.New(items)
-        End Sub
-    End Class
-    Public Class HeadersFooters : Inherits Coll(Of HeaderFooter)
-        Friend Sub New(items As IEnumerable(Of HeaderFooter))
             MyBase.New(items)
         End Sub
     End Class
@@ -430,10 +395,7 @@ Namespace Microsoft.Office.Interop.Word
         Friend Sub New(owner As StoryObject)
             Me.owner = owner
         End Sub
-        Public Property Type As WdWrapType
-            Get
-                Return CType(owner.State("WrapType", WdWrapType.wdWrapSquare), WdWrapType)
-            End Get
+        Public WriteOnly Property Type As WdWrapType
             Set(value As WdWrapType)
                 owner.SetState("WrapType", value)
             End Set
@@ -579,7 +541,7 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     ''' <summary>Bookmarks of a range (Add marks that range) or of the document (Add marks the
-    ''' given range, else the selection); an existing name moves.</summary>
+    ''' selection); an existing name moves; Item takes a name.</summary>
     Public Class Bookmarks : Inherits Coll(Of Bookmark)
         Private ReadOnly doc As Document
         Private ReadOnly target As Range
@@ -591,12 +553,9 @@ Namespace Microsoft.Office.Interop.Word
 
         Default Public Shadows ReadOnly Property Item(Index As Object) As Bookmark
             Get
-                If TypeOf Index Is String Then
-                    Dim b = doc.Bookmarks.Items.FirstOrDefault(Function(x) x.Name = CStr(Index))
-                    If b Is Nothing Then Throw New COMException("The requested member of the collection does not exist")
-                    Return b
-                End If
-                Return Items(CInt(Index) - 1)
+                Dim b = doc.Bookmarks.Items.FirstOrDefault(Function(x) x.Name = CStr(Index))
+                If b Is Nothing Then Throw New COMException("The requested member of the collection does not exist")
+                Return b
             End Get
         End Property
 
@@ -604,8 +563,8 @@ Namespace Microsoft.Office.Interop.Word
             Return doc.Bookmarks.Items.Any(Function(b) b.Name = Name)
         End Function
 
-        Public Function Add(Name As String, Optional Range As Object = Nothing) As Bookmark
-            Dim r As Range = If(CType(Range, Range), If(target, doc.ActiveWindow.Selection.Range))
+        Public Function Add(Name As String) As Bookmark
+            Dim r As Range = If(target, doc.ActiveWindow.Selection.Range)
             For Each old In doc.Bookmarks.Items.Where(Function(x) x.Name = Name)
                 old.Delete()
             Next
@@ -697,16 +656,16 @@ Namespace Microsoft.Office.Interop.Word
             Me.doc = doc
             Me.sectPr = sectPr
         End Sub
-        Private Function Parts(Of T As W.HeaderFooterReferenceType)() As HeadersFooters
+        Private Function Parts(Of T As W.HeaderFooterReferenceType)() As Coll(Of HeaderFooter)
             Dim mp = doc.Pkg.MainDocumentPart
-            Return New HeadersFooters(sectPr.Elements(Of T)().Select(Function(r) mp.GetPartById(r.Id.Value)).Select(Function(p) New HeaderFooter(doc.StoryFor(p.RootElement, p))))
+            Return New Coll(Of HeaderFooter)(sectPr.Elements(Of T)().Select(Function(r) mp.GetPartById(r.Id.Value)).Select(Function(p) New HeaderFooter(doc.StoryFor(p.RootElement, p))))
         End Function
-        Public ReadOnly Property Headers As HeadersFooters
+        Public ReadOnly Property Headers As Coll(Of HeaderFooter)
             Get
                 Return Parts(Of W.HeaderReference)()
             End Get
         End Property
-        Public ReadOnly Property Footers As HeadersFooters
+        Public ReadOnly Property Footers As Coll(Of HeaderFooter)
             Get
                 Return Parts(Of W.FooterReference)()
             End Get

@@ -35,8 +35,6 @@ Namespace Microsoft.Office.Interop.Word
                 Select Case Type
                     Case WdInformation.wdActiveEndPageNumber
                         Return Story.PageOf([End])
-                    Case WdInformation.wdNumberOfPagesInDocument
-                        Return Story.PageOf(Story.Length)
                     Case WdInformation.wdVerticalPositionRelativeToPage
                         Return Story.VerticalPosition(Start)
                 End Select
@@ -90,9 +88,9 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
-        Public ReadOnly Property Paragraphs As Paragraphs
+        Public ReadOnly Property Paragraphs As Coll(Of Paragraph)
             Get
-                Return New Paragraphs(Story.Elements(Of W.Paragraph)().Where(Function(p) Story.EndOf(p) > Start AndAlso (Story.StartOf(p) < [End] OrElse (Start = [End] AndAlso Story.StartOf(p) <= Start))).Select(Function(p) New Paragraph(Story, p)))
+                Return New Coll(Of Paragraph)(Story.Elements(Of W.Paragraph)().Where(Function(p) Story.EndOf(p) > Start AndAlso (Story.StartOf(p) < [End] OrElse (Start = [End] AndAlso Story.StartOf(p) <= Start))).Select(Function(p) New Paragraph(Story, p)))
             End Get
         End Property
 
@@ -114,24 +112,24 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
-        Public ReadOnly Property Fields As Fields
+        Public ReadOnly Property Fields As Coll(Of Field)
             Get
                 Dim list As New List(Of Field)
                 list.AddRange(Inside(Of W.SimpleField)().Select(Function(f) New Field(Story, f)))
                 list.AddRange(Story.Fields().Where(Function(f) f.Start >= Start AndAlso f.End <= [End]).Select(Function(f) New Field(Story, f.Key)))
-                Return New Fields(list.OrderBy(Function(f) f.Position))
+                Return New Coll(Of Field)(list.OrderBy(Function(f) f.Position))
             End Get
         End Property
 
-        Public ReadOnly Property Footnotes As Footnotes
+        Public ReadOnly Property Footnotes As Coll(Of Footnote)
             Get
-                Return New Footnotes(Inside(Of W.FootnoteReference)().Select(Function(r) New Footnote(Story, r)))
+                Return New Coll(Of Footnote)(Inside(Of W.FootnoteReference)().Select(Function(r) New Footnote(Story, r)))
             End Get
         End Property
 
-        Public ReadOnly Property Endnotes As Endnotes
+        Public ReadOnly Property Endnotes As Coll(Of Endnote)
             Get
-                Return New Endnotes(Inside(Of W.EndnoteReference)().Select(Function(r) New Endnote(Story, r)))
+                Return New Coll(Of Endnote)(Inside(Of W.EndnoteReference)().Select(Function(r) New Endnote(Story, r)))
             End Get
         End Property
 
@@ -148,9 +146,7 @@ Namespace Microsoft.Office.Interop.Word
         End Property
 
         ''' <summary>Inserts the note's number as a NOTEREF field; this range becomes the field.</summary>
-        Public Sub InsertCrossReference(ReferenceType As Object, ReferenceKind As Object, ReferenceItem As Object,
-                                        Optional InsertAsHyperlink As Object = Nothing, Optional IncludePosition As Object = Nothing,
-                                        Optional SeparateNumbers As Object = Nothing, Optional SeparatorString As Object = Nothing)
+        Public Sub InsertCrossReference(ReferenceType As Object, ReferenceKind As Object, ReferenceItem As Object)
             Dim number As String = CInt(ReferenceItem).ToString()
             Dim field As New W.SimpleField(New W.Run(New W.Text(number))) With {.Instruction = " NOTEREF _Ref" & number & " \f \h "}
             Story.InsertAt(Start, field, False)
@@ -212,7 +208,7 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
-        Public ReadOnly Property Paragraphs As Paragraphs
+        Public ReadOnly Property Paragraphs As Coll(Of Paragraph)
             Get
                 Return rng.Paragraphs
             End Get
@@ -224,51 +220,40 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         Public Function HomeKey(Optional Unit As Object = Nothing, Optional Extend As Object = Nothing) As Integer
-            SelectSpan(rng.Story, 0, If(CInt(If(Extend, 0)) = WdMovementType.wdExtend, rng.End, 0), Nothing)
+            SelectSpan(rng.Story, 0, 0, Nothing)
             Return 0
         End Function
 
         ''' <summary>The end of the story is before its final paragraph mark.</summary>
         Public Function EndKey(Optional Unit As Object = Nothing, Optional Extend As Object = Nothing) As Integer
             Dim last As Integer = System.Math.Max(0, rng.Story.Length - 1)
-            SelectSpan(rng.Story, If(CInt(If(Extend, 0)) = WdMovementType.wdExtend, rng.Start, last), last, Nothing)
+            SelectSpan(rng.Story, last, last, Nothing)
             Return 0
         End Function
 
-        Public Function MoveStart(Optional Unit As Object = WdUnits.wdCharacter, Optional Count As Object = 1) As Integer
+        ''' <summary>wdStory: Start moves to the story's start (Count &lt; 0) or end.</summary>
+        Public Function MoveStart(Unit As Object, Count As Object) As Integer
             shape = Nothing
-            If CInt(Unit) = WdUnits.wdStory Then
-                rng.Start = If(CInt(Count) < 0, 0, rng.Story.Length)
-            Else
-                rng.Start = System.Math.Max(0, System.Math.Min(rng.Story.Length, rng.Start + CInt(Count)))
-            End If
+            rng.Start = If(CInt(Count) < 0, 0, rng.Story.Length)
             If rng.End < rng.Start Then rng.End = rng.Start
             Return 0
         End Function
 
         ''' <summary>wdRow: End moves to the Count-th row end behind it, in the table of the row
         ''' that holds Start.</summary>
-        Public Function MoveEnd(Optional Unit As Object = WdUnits.wdCharacter, Optional Count As Object = 1) As Integer
+        Public Function MoveEnd(Unit As Object, Optional Count As Object = 1) As Integer
             shape = Nothing
             Dim s As Story = rng.Story
-            Select Case CInt(Unit)
-                Case WdUnits.wdRow
-                    Dim row = s.Elements(Of W.TableRow)().LastOrDefault(Function(r) s.StartOf(r) <= rng.Start AndAlso s.EndOf(r) > rng.Start)
-                    If row Is Nothing Then Return 0
-                    Dim rowEnds = row.Parent.Elements(Of W.TableRow)().Select(Function(r) s.EndOf(r)).Where(Function(e) e > rng.End).OrderBy(Function(e) e).ToList()
-                    If rowEnds.Count = 0 Then Return 0
-                    rng.End = rowEnds(System.Math.Min(CInt(Count), rowEnds.Count) - 1)
-                Case WdUnits.wdStory
-                    rng.End = If(CInt(Count) < 0, 0, s.Length)
-                Case Else
-                    rng.End = System.Math.Max(0, System.Math.Min(s.Length, rng.End + CInt(Count)))
-            End Select
-            If rng.Start > rng.End Then rng.Start = rng.End
+            Dim row = s.Elements(Of W.TableRow)().LastOrDefault(Function(r) s.StartOf(r) <= rng.Start AndAlso s.EndOf(r) > rng.Start)
+            If row Is Nothing Then Return 0
+            Dim rowEnds = row.Parent.Elements(Of W.TableRow)().Select(Function(r) s.EndOf(r)).Where(Function(e) e > rng.End).OrderBy(Function(e) e).ToList()
+            If rowEnds.Count = 0 Then Return 0
+            rng.End = rowEnds(System.Math.Min(CInt(Count), rowEnds.Count) - 1)
             Return 1
         End Function
 
         ''' <summary>wdGoToPage: collapses the selection at the start of page Count.</summary>
-        Public Function [GoTo](Optional What As Object = Nothing, Optional Which As Object = Nothing, Optional Count As Object = Nothing, Optional Name As Object = Nothing) As Range
+        Public Function [GoTo](Optional What As Object = Nothing, Optional Which As Object = Nothing, Optional Count As Object = Nothing) As Range
             Dim s As Story = doc.Main
             Dim p As Integer = s.PageStart(CInt(If(Count, 1)))
             SelectSpan(s, p, p, Nothing)
@@ -279,7 +264,7 @@ Namespace Microsoft.Office.Interop.Word
             Clipboard.PutMetafile(EnhMetaFileBits)
         End Sub
 
-        Public Function Delete(Optional Unit As Object = Nothing, Optional Count As Object = Nothing) As Integer
+        Public Function Delete() As Integer
             shape = Nothing
             Dim s As Story = rng.Story
             Dim p As Integer = rng.Start
@@ -292,8 +277,7 @@ Namespace Microsoft.Office.Interop.Word
         ''' <summary>Inserts the clipboard's metafile as an inline picture at the selection's start,
         ''' sized by its frame; the selection then stands behind it.</summary>
         Public Sub PasteSpecial(Optional IconIndex As Object = Nothing, Optional Link As Object = Nothing, Optional Placement As Object = Nothing,
-                                Optional DisplayAsIcon As Object = Nothing, Optional DataType As Object = Nothing,
-                                Optional IconFileName As Object = Nothing, Optional IconLabel As Object = Nothing)
+                                Optional DisplayAsIcon As Object = Nothing, Optional DataType As Object = Nothing)
             Dim bytes As Byte() = Clipboard.GetMetafile()
             If bytes Is Nothing Then Throw New COMException("The clipboard holds no picture")
             Dim size = Metafile.FrameSize(bytes)

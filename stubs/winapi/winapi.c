@@ -75,8 +75,6 @@ int64_t EnumClipboardFormats(int64_t format) {
     return 0;
 }
 
-int64_t GetClipboardSequenceNumber(void) { return clip_count; }
-
 int64_t SetEnhMetaFileBits(int64_t size, const unsigned char *bytes) {
     if (size <= 0 || !bytes) return 0;
     return new_handle(bytes, size);
@@ -91,24 +89,13 @@ int64_t GetEnhMetaFileBits(int64_t handle, int64_t size, unsigned char *buffer) 
     return n;
 }
 
-/* The file name may come as UTF-8 or, from an Auto declaration, as UTF-16: both are accepted. */
+/* Mono passes the file name of a Declare Auto line as UTF-8. */
 int64_t CopyEnhMetaFile(int64_t handle, const char *file) {
     char path[4096];
     if (!valid(handle)) return 0;
     if (file) {
-        if (file[0] && file[1] == 0) {
-            const uint16_t *w = (const uint16_t *)file;
-            size_t n = 0;
-            for (; *w && n + 4 < sizeof path; w++) {
-                if (*w < 0x80) path[n++] = (char)*w;
-                else if (*w < 0x800) { path[n++] = 0xC0 | (*w >> 6); path[n++] = 0x80 | (*w & 0x3F); }
-                else { path[n++] = 0xE0 | (*w >> 12); path[n++] = 0x80 | ((*w >> 6) & 0x3F); path[n++] = 0x80 | (*w & 0x3F); }
-            }
-            path[n] = 0;
-        } else {
-            strncpy(path, file, sizeof path - 1);
-            path[sizeof path - 1] = 0;
-        }
+        strncpy(path, file, sizeof path - 1);
+        path[sizeof path - 1] = 0;
         for (char *p = path; *p; p++) if (*p == '\\') *p = '/';
         FILE *f = fopen(path, "wb");
         if (!f) return 0;
