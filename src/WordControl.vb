@@ -204,10 +204,7 @@ Public Class WordControl
                     cropCorrectionBottom = CSng(paramParser.getAsSingleParameterValue(paramParser.getParameterValues("cropcorrectionbottom"), cropCorrectionBottom.ToString))
                     captureNameMode = paramParser.getAsSingleParameterValue(paramParser.getParameterValuesLowercase("namesource"), captureNameMode)
 
-                    Dim types As List(Of String) = paramParser.getParameterValuesLowercase("types")
-                    If (types.Count = 0) Then types = New List(Of String) From {"table", "shape", "inlineshape", "omath"}
-
-                    processAllParts(types, paramParser.getParameterValuesLowercase("within"), _
+                    processAllParts(paramParser.getParameterValuesLowercase("types"), paramParser.getParameterValuesLowercase("within"), _
                                     paramParser.getAsSingleParameterValue(paramParser.getParameterValues("format"), "emf"), _
                                     paramParser.getAsSingleParameterValue(paramParser.getParameterValues("externalpath")), _
                                     commandName, paramParser.getParameterValues("skippedtablestyles"), _
@@ -1288,11 +1285,10 @@ Public Class WordControl
 
         Util.messageDebug("processAllInlineShapesInRange() exit")
     End Function
-#End Region
-
 
     ''' <summary>
-    ''' Walks the parts named in within (lowercase; none means all) in the order that
+    ''' Walks the parts named in within (lowercase; none means all) for the objects named in types
+    ''' (lowercase; none means all) in the order that
     ''' Capturing.captureAllObjects walks them, and hands each part's range to
     ''' processAllObjectsInRange. The counter starts at 0 and goes on from part to part, so the tag
     ''' pass and the capture pass give an object the same generated name.
@@ -1307,6 +1303,9 @@ Public Class WordControl
                                nameSource As String)
         Util.messageDebug("processAllParts(types " & Util.listToString(types) & ", within " & Util.listToString(within) & ", action " & action & ") enter")
 
+        If (types.Count = 0) Then
+            types = New List(Of String) From {"table", "shape", "inlineshape", "omath"}
+        End If
         If (within.Count = 0) Then
             within = New List(Of String) From {"body", "textbox", "footnote", "endnote", "header", "footer", "comment"}
         End If
@@ -1420,6 +1419,9 @@ Public Class WordControl
 
         Util.messageDebug("processAllShapesInRange() exit")
     End Function
+#End Region
+
+#Region "CAPTURING HELPER"
 
     ''' <summary>
     ''' Deletes the capture bookmark tagName where the document has it.
@@ -1429,8 +1431,6 @@ Public Class WordControl
             wordDocument.Bookmarks(tagName).Delete()
         End If
     End Sub
-
-#Region "CAPTURING HELPER"
 
     ''' <summary>
     ''' Selects rows startRow..endRow (1-based, inclusive) and copies them to the clipboard.
