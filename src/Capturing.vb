@@ -31,10 +31,11 @@ Public Class Capturing
         ' One blank slide with no placeholders is reused for every paste.
         Me.pptSlide = Me.pptPresentation.Slides.Add(1, PowerPoint.PpSlideLayout.ppLayoutBlank)
         ' Earlier ilgw_CAPTURE bookmarks are removed so a rerun does not keep names from a
-        ' previous numbering.
+        ' previous numbering. They are listed first, as deleting from the live collection while
+        ' walking it would skip some.
         If (action = Me.setBookmark) Then
             Dim myr As Microsoft.Office.Interop.Word.Bookmark
-            For Each myr In Me.wordDocument.Range.Bookmarks
+            For Each myr In Me.wordDocument.Range.Bookmarks.Cast(Of Word.Bookmark)().ToList()
                 If (myr.Name.StartsWith("ilgw_CAPTURE")) Then
                     myr.Delete()
                 End If
@@ -44,9 +45,12 @@ Public Class Capturing
         ' therefore give the same object the same name, as long as both walk the objects in
         ' the same order.
         Me.capturedObjectCounter = 0
-        Me.captureAllObjects(types, within, action)
-        Me.pptPresentation.Close()
-        Me.pptAapplication.Quit()
+        Try
+            Me.captureAllObjects(types, within, action)
+        Finally
+            Me.pptPresentation.Close()
+            Me.pptAapplication.Quit()
+        End Try
     End Sub
 
     Private Sub captureAllObjects(types As List(Of String), within As List(Of String), action As String)
@@ -143,11 +147,14 @@ Public Class Capturing
             Me.captureAllTablesInRange(myrange, action)
         End If
 
+        ' The inline shapes are listed before the shape pass, because the capture pass makes
+        ' floating pictures inline, and they must not be captured and counted again.
+        Dim myinlineshapes As List(Of Word.InlineShape) = myrange.InlineShapes.Cast(Of Word.InlineShape)().ToList()
         If (types.Contains("SHAPE")) Then
             Me.captureAllShapesInRange(myrange, action)
         End If
         If (types.Contains("INLINESHAPE")) Then
-            Me.captureAllInlineShapesInRange(myrange, action)
+            Me.captureAllInlineShapesInRange(myinlineshapes, action)
         End If
         If (types.Contains("OMATH")) Then
             Me.captureAllOmathsInRange(myrange, action)
@@ -182,11 +189,11 @@ Public Class Capturing
 
     End Sub
 
-    Private Sub captureAllInlineShapesInRange(myrange As Microsoft.Office.Interop.Word.Range, action As String)
+    Private Sub captureAllInlineShapesInRange(myinlineshapes As List(Of Word.InlineShape), action As String)
 
         Util.messageDebug("captureAllInlineShapesInRange() enter")
 
-        For Each myinlineshape As Microsoft.Office.Interop.Word.InlineShape In myrange.InlineShapes
+        For Each myinlineshape As Microsoft.Office.Interop.Word.InlineShape In myinlineshapes
             Util.messageDebug("... capturing one inlineShape")
             Try
                 If (action = Me.doCapture) Then
@@ -253,6 +260,7 @@ Public Class Capturing
                     End If
                 Next
                 myprefwidth += 5
+                mytable.PreferredWidth = myprefwidth
 
             End If
 
@@ -418,14 +426,14 @@ Public Class Capturing
                 If (pasted.Width > 2000) Then
                     pasted.Width = 2000
                 End If
-                pasted.Export(Me.outputPathForImages & capturedObjectName & "-export.emf", PowerPoint.PpShapeFormat.ppShapeFormatWMF, 0, 0, PowerPoint.PpExportMode.ppRelativeToSlide)
+                pasted.Export(Me.outputPathForImages & capturedObjectName & "-export.emf", PowerPoint.PpShapeFormat.ppShapeFormatEMF, 0, 0, PowerPoint.PpExportMode.ppRelativeToSlide)
                 pasted.Export(Me.outputPathForImages & capturedObjectName & "-export.png", PowerPoint.PpShapeFormat.ppShapeFormatPNG, 0, 0, PowerPoint.PpExportMode.ppRelativeToSlide)
 
                 ' This writes Word's own metafile of the selection, unscaled, next to the two
                 ' PowerPoint exports.
-                Dim binWriter As BinaryWriter = New BinaryWriter(File.Open(Me.outputPathForImages & capturedObjectName & ".emf", FileMode.Create))
-                binWriter.Write(Me.wordDocument.ActiveWindow.Selection.EnhMetaFileBits)
-                binWriter.Close()
+                Using binWriter As BinaryWriter = New BinaryWriter(File.Open(Me.outputPathForImages & capturedObjectName & ".emf", FileMode.Create))
+                    binWriter.Write(Me.wordDocument.ActiveWindow.Selection.EnhMetaFileBits)
+                End Using
 
             Catch ex As Exception
                 Util.messageError("... error for " & capturedObjectName & "  : " & ex.ToString)
@@ -462,9 +470,10 @@ Public Class Capturing
     ''' </summary>
     Public Shared Function Main(ByVal CmdArgs() As String) As Int32
 
+        Dim myword As Word.Application = Nothing
         Try
             Dim mydocument As String = "C:\Users\Jane Doe\Desktop\hbp-in\fail\4360a.doc"
-            Dim myword As Word.Application = New Word.Application
+            myword = New Word.Application
             Dim mydocuments As Word.Documents = myword.Documents
             Dim mydoc As Word.Document = mydocuments.Open(mydocument, False, , False)
 
@@ -480,6 +489,8 @@ Public Class Capturing
 
         Catch ex As Exception
             Util.messageError("error '" & ex.ToString & "' in Main")
+            ' Quitting without saving also closes the document.
+            If (Not IsNothing(myword)) Then myword.Quit(False)
             Return (-1)
         End Try
 

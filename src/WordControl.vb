@@ -115,9 +115,9 @@ Public Class WordControl
     Private Declare Auto Function IsClipboardFormatAvailable Lib "user32.dll" (ByVal wFormat As UInteger) As IntPtr
     Private Declare Auto Function GetClipboardData Lib "user32.dll" (ByVal uFormat As UInteger) As IntPtr
     Private Declare Auto Function EmptyClipboard Lib "user32.dll" () As Boolean
-    Private Declare Auto Function CountClipboardFormats Lib "user32.dll" () As Long
+    Private Declare Auto Function CountClipboardFormats Lib "user32.dll" () As Integer
 
-    Private Declare Auto Function GetClipboardSequenceNumber Lib "user32.dll" () As Long
+    Private Declare Auto Function GetClipboardSequenceNumber Lib "user32.dll" () As Integer
 
     ''' <summary>
     ''' With a file name, CopyEnhMetaFile writes the metafile to disk and returns a new handle that
@@ -127,9 +127,9 @@ Public Class WordControl
 
     Private Declare Auto Function DeleteEnhMetaFile Lib "gdi32.dll" (ByVal hemf As IntPtr) As Boolean
 
-    Private Declare Auto Function GlobalLock Lib "kernel32" (ByVal hMem As Long) As Long
+    Private Declare Auto Function GlobalLock Lib "kernel32" (ByVal hMem As IntPtr) As IntPtr
 
-    Private Declare Auto Function GlobalUnlock Lib "kernel32" (ByVal hMem As Long) As Long
+    Private Declare Auto Function GlobalUnlock Lib "kernel32" (ByVal hMem As IntPtr) As Boolean
 
 #End Region
 
@@ -597,11 +597,10 @@ Public Class WordControl
 
             writer.WriteEndElement()
 
-            writer.Close()
         Catch excp As Exception
             Console.WriteLine("exception in objectinfo:" + excp.ToString)
         Finally
-
+            writer.Close()
         End Try
 
 
@@ -652,12 +651,11 @@ Public Class WordControl
 
             writer.WriteEndElement()
 
-            writer.Close()
         Catch excp As Exception
             Console.WriteLine(cPara)
             Console.WriteLine("exception in objectinfo:" + excp.ToString)
         Finally
-
+            writer.Close()
         End Try
 
 
@@ -848,14 +846,15 @@ Public Class WordControl
             If Not skipTable Then
                 For Each tableStyle As String In skippedTableStyles
                     ' A leading "!" is stripped before the entry is compared with the style's
-                    ' local name.
-                    If tableStyle.StartsWith("!") Then
-                        skipRecurse = True
+                    ' local name; a matching "!" entry also keeps the table's cells unvisited.
+                    Dim noRecurse As Boolean = tableStyle.StartsWith("!")
+                    If noRecurse Then
                         tableStyle = tableStyle.Substring(1)
                     End If
 
                     If (s.NameLocal = tableStyle) Then
                         skipTable = True
+                        skipRecurse = noRecurse
                         Util.messageDebug("  - skipping table with style " + tableStyle.ToString + " (" + rang + ")")
                         Exit For
                     End If
@@ -863,7 +862,7 @@ Public Class WordControl
             End If
 
             ' Recurse through table
-            If ((Not skipRecurse) And recurseIntoTables) Or skipTable Then
+            If (Not skipRecurse) And (recurseIntoTables Or skipTable) Then
                 Util.messageDebug("    descending into cells recursively")
 
                 ' copy types set to avoid processing within cells
@@ -878,11 +877,11 @@ Public Class WordControl
 
                 ' copy types set to avoid processing within nested tables
                 Dim tableTypes = New List(Of String)
-                tableTypes.Add("table")
+                If types.Contains("table") Then tableTypes.Add("table")
 
                 For Each nestedTable As Word.Table In mytable.Tables
                     Util.messageVerbose("  # recursing into nesting tables: types=" + Util.listToString(tableTypes) + " skippedTableStyles=" + Util.listToString(skippedTableStyles) + " recurseIntoTables=" + recurseIntoTables.ToString)
-                    index = processSingleTable(nestedTable, types, index, format, externalpath, action, skippedTableStyles, recurseIntoTables, nameSource, within)
+                    index = processSingleTable(nestedTable, tableTypes, index, format, externalpath, action, skippedTableStyles, recurseIntoTables, nameSource, within)
                     Util.messageVerbose("  # RETURN from recursing into nesting tables")
                 Next
             End If
@@ -1727,7 +1726,7 @@ Public Class WordControl
                     ptr = GetClipboardData(CF_ENHMETAFILE)
                     Util.messageVerbose("... after GetClipboardData, Err.LastDllError=" & Err.LastDllError.ToString)
                     If (Not ptr.Equals(IntPtr.Zero)) Then
-                        GlobalLock(CType(ptr, Long))
+                        GlobalLock(ptr)
 
                         If format.ToUpper() = "EMF" Then
                             ' here dirty, old-fashioned code comes into play
@@ -1746,7 +1745,7 @@ Public Class WordControl
                             success = False
                         End If
                         ' release lock after copying is done
-                        GlobalUnlock(CType(ptr, Long))
+                        GlobalUnlock(ptr)
 
                     Else
                         Util.messageDebug("... got no data for file " & fileName)
@@ -1755,10 +1754,12 @@ Public Class WordControl
                 Else
                     Util.messageVerbose("... we know there is no EMF")
                     foundMetafile = False
+                    success = False
                 End If
             Catch e As Exception
                 Util.messageError("... exception: " + e.Message.ToString)
                 foundMetafile = False
+                success = False
             Finally
                 Util.messageVerbose("... before clipboard is closed")
                 ' Always closed here; while it is open, no other process, Word included, can
@@ -1809,21 +1810,19 @@ Public Class WordControl
                 oADODBStream = CreateObject("ADODB.Stream")
                 With oADODBStream
                     ' 1 is the ADODB binary stream type. SaveToFile by default refuses to
-                    ' overwrite, so an existing file makes the write fail; that failure is only
-                    ' logged.
+                    ' overwrite, so an existing file makes the write fail, and False is returned.
                     .Type = 1
                     .Open()
                     .Write(wordDocument.ActiveWindow.Selection.EnhMetaFileBits)
                     .SaveToFile(fileName)
                     .Close()
                 End With
+                saveSelectionToFormat = True
 
             Catch ex As Exception
                 Util.messageError("... error for file " & fileName)
             End Try
             oADODBStream = Nothing
-
-            saveSelectionToFormat = True
         End If
 
         Util.messageDebug("saveSelectionToFormat() exit")
@@ -1867,7 +1866,7 @@ Public Class WordControl
 
         Try
             Dim ptr As IntPtr = metafile.GetHenhmetafile()
-            CopyEnhMetaFile(ptr, fileName)
+            DeleteEnhMetaFile(CopyEnhMetaFile(ptr, fileName))
             DeleteEnhMetaFile(ptr)
         Catch e As Exception
             Util.messageError("... error for file " & fileName)

@@ -350,10 +350,10 @@ Public Class Util
         Return buffer
     End Function
 
-    Private Declare Function CountClipboardFormats Lib "user32" () As Long
-    Private Declare Function EnumClipboardFormats& Lib "user32" (ByVal wFormat&)
-    Private Declare Function OpenClipboard& Lib "user32" (ByVal hWnd&)
-    Private Declare Function CloseClipboard& Lib "user32" ()
-    Private Declare Function GetClipboardFormatName& Lib "user32" Alias "GetClipboardFormatNameA" (ByVal wFormat&, ByVal lpString$, ByVal nMaxCount&)
+    Private Declare Function CountClipboardFormats Lib "user32" () As Integer
+    Private Declare Function EnumClipboardFormats% Lib "user32" (ByVal wFormat%)
+    Private Declare Function OpenClipboard% Lib "user32" (ByVal hWnd As IntPtr)
+    Private Declare Function CloseClipboard% Lib "user32" ()
+    Private Declare Function GetClipboardFormatName% Lib "user32" Alias "GetClipboardFormatNameA" (ByVal wFormat%, ByVal lpString$, ByVal nMaxCount%)
 
 End Class

@@ -40,7 +40,8 @@ Public Class ImageProcessor
                     Dim filename As String = paramparser.getAsSingleParameterValue(paramparser.getParameterValues("filename"))
 
                     ' The image stays in the field and every later command uses it until the next
-                    ' "open" replaces it.
+                    ' "open" replaces it and releases the previous one.
+                    If (Not IsNothing(img)) Then img.Dispose()
                     img = Image.FromFile(filename, True)
 
                     messageInfo("image '" & filename & "' successfully loaded. Properties:")
@@ -172,6 +173,8 @@ Public Class ImageProcessor
                     ' frame 420 pixels wide, with the image drawn at offset (10, 10). The screen
                     ' device context serves only as the reference for the metafile.
                     Dim m As New Imaging.Metafile(m1, offScreenGraphics.GetHdc(), New RectangleF(0, 0, newImgWidth + 2 * padding, newImgHeight + 2 * padding), System.Drawing.Imaging.MetafileFrameUnit.Pixel, EmfType.EmfPlusDual)
+                    offScreenGraphics.ReleaseHdc()
+                    offScreenGraphics.Dispose()
                     Dim g As Graphics = Graphics.FromImage(m)
 
                     g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
@@ -216,9 +219,9 @@ Public Class ImageProcessor
                         imgOut.RotateFlip(RotateFlipType.Rotate180FlipNone)
                         imgOut.RotateFlip(RotateFlipType.Rotate180FlipNone)
                         imgOut.Save(filename, saveformat)
-                        imgOut.Dispose()
 
                     End If
+                    imgOut.Dispose()
 
 
                 ElseIf nextCommand = "rendersave" Then
@@ -321,14 +324,15 @@ Public Class ImageProcessor
         Dim targetWidth As Integer = 0
         Dim targetHeight As Integer = 0
 
-        ' Assigning to Integer rounds the sum. For example, 8.27 in at 300 dpi gives 2480.3 + 0.5,
-        ' stored as 2481.
-        targetWidth = physIntrinsicWidthIN * resolution + 0.5
-        targetHeight = physIntrinsicHeightIN * resolution + 0.5
+        ' Assigning to Integer rounds. For example, 8.27 in at 300 dpi gives 2480.3, stored as 2480.
+        targetWidth = physIntrinsicWidthIN * resolution
+        targetHeight = physIntrinsicHeightIN * resolution
 
         Console.Out.WriteLine("rendersave.INFO physIntrinsicSize=" & physIntrinsicWidth.ToString() & "x" & physIntrinsicHeight.ToString() & " = " & physIntrinsicWidthIN.ToString() & "in x " & physIntrinsicHeightIN.ToString() & "in ;; desiredResolution=" & resolution.ToString() & " ;; targetSize=" & targetWidth.ToString() & "x" & targetHeight.ToString())
 
         Dim m = New Imaging.Metafile(m1, offScreenGraphics.GetHdc(), New RectangleF(0, 0, targetWidth, targetHeight), System.Drawing.Imaging.MetafileFrameUnit.Pixel, EmfType.EmfPlusDual)
+        offScreenGraphics.ReleaseHdc()
+        offScreenGraphics.Dispose()
         Dim g As Graphics = Graphics.FromImage(m)
 
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality

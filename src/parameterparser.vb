@@ -25,7 +25,7 @@ Public Class ParameterParser
                 ' return the default.
                 If Not CurrentArgumentName = "" Then
                     If parameterDictionary.ContainsKey(CurrentArgumentName) Then
-                        CurrentArguments.Add(arg)
+                        parameterDictionary(CurrentArgumentName).Add(arg)
                     Else
                         CurrentArguments = New List(Of String)()
                         CurrentArguments.Add(arg)

@@ -47,6 +47,16 @@ Public Class CapturingTests
         Using png = Drawing.Image.FromFile(dir & "ilgw_CAPTURE_INLINESHAPE_4-export.png")
             Assert.Equal(New Drawing.Size(200, 100), png.Size)
         End Using
+
+        ' a floating picture made inline by the capture pass is not captured again as an inline shape
+        Dim floating = NewFolder()
+        WriteDocx(floating & "f.docx", "<w:p>" & Picture(1, 40, 30).Replace("wp:inline", "wp:anchor") & "</w:p><w:p>" & Picture(2, 100, 50) & "</w:p>")
+        doc = word.Documents.Open(floating & "f.docx")
+        capture = New il_gw3.Capturing(word, doc, floating)
+        capture.doCapturing(New List(Of String), New List(Of String), il_gw3.Capturing.setBookmark)
+        capture.doCapturing(New List(Of String), New List(Of String), il_gw3.Capturing.doCapture)
+        Assert.Equal({"ilgw_CAPTURE_INLINESHAPE_2", "ilgw_CAPTURE_SHAPE_1"}, Bookmarks(doc).OrderBy(Function(n) n))
+        Assert.Equal({"ilgw_CAPTURE_INLINESHAPE_2.emf", "ilgw_CAPTURE_SHAPE_1.emf"}, Directory.GetFiles(floating, "ilgw_*.emf").Where(Function(f) Not f.Contains("-export")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(n) n))
     End Sub
 
     <Fact>

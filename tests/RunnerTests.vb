@@ -84,7 +84,7 @@ Public Class RunnerTests
         Assert.Equal("Word extra", commands.getAsSingleCommandValue(commands.getCurrentCommandParameters()))
         Assert.Equal("open", commands.getNextCommandName())
         Dim parameters As New il_gw3.ParameterParser
-        parameters.parseParameters(New List(Of String) From {"dropped", "-p", "FileName", "a", "b", "-p", "Types", "Table", "OMath", "-p", "empty"})
+        parameters.parseParameters(New List(Of String) From {"dropped", "-p", "FileName", "a", "-p", "Types", "Table", "OMath", "-p", "empty", "-p", "filename", "b"})
         Assert.Equal("a b", parameters.getAsSingleParameterValue(parameters.getParameterValues("filename")))
         Assert.Equal({"table", "omath"}, parameters.getParameterValuesLowercase("types"))
         Assert.Equal("none", parameters.getAsSingleParameterValue(parameters.getParameterValues("empty"), "none"))

@@ -116,6 +116,20 @@ Public Class WordTests
         Assert.Equal(101, Word(dir & "s.docx", "-c", "capture", "-p", "types", "table", "inlineshape", "-p", "skippedtablestyles", "Skip Me", "-p", "externalpath", dir).Code)
         Assert.Empty(Files(dir, "*TABLE*"))
         Assert.Contains("ilgw_CAPTURE_INLINESHAPE_0_x1.emf", Files(dir, "*.emf"))
+
+        ' a "!" entry for another style leaves this table as if nothing were skipped
+        Dim plain = NewFolder(), other = NewFolder()
+        Word(dir & "s.docx", "-c", "capture", "-p", "types", "table", "inlineshape", "-p", "recurseintotables", "true", "-p", "externalpath", plain)
+        Word(dir & "s.docx", "-c", "capture", "-p", "types", "table", "inlineshape", "-p", "recurseintotables", "true", "-p", "skippedtablestyles", "!Other", "-p", "externalpath", other)
+        Assert.Equal(Files(plain, "*.emf"), Files(other, "*.emf"))
+
+        ' a nested table's own pass takes only the table: its picture is reached through the outer
+        ' table's cells and the body
+        Dim nested = NewFolder()
+        WriteDocx(dir & "n.docx", New Text.RegularExpressions.Regex("</w:p></w:tc>").Replace(Table(1), "</w:p>" & Table(1, "", Picture(6, 20, 20)) & "<w:p/></w:tc>", 1) & "<w:p/>")
+        Word(dir & "n.docx", "-c", "capture", "-p", "types", "table", "inlineshape", "-p", "recurseintotables", "true", "-p", "externalpath", nested)
+        Assert.Equal(2, Files(nested, "*TABLE*").Length)
+        Assert.Equal(3, Files(nested, "*INLINESHAPE*").Length)
     End Sub
 
     <Fact>

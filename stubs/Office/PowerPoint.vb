@@ -17,7 +17,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Enum
     Public Enum PpShapeFormat
         ppShapeFormatPNG = 2
-        ppShapeFormatWMF = 4
+        ppShapeFormatEMF = 5
     End Enum
     Public Enum PpExportMode
         ppRelativeToSlide = 1
@@ -160,7 +160,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
                           Optional ExportMode As PpExportMode = PpExportMode.ppRelativeToSlide)
             If Not owner.Items.Contains(Me) Then Throw New COMException("The shape has been deleted")
             Select Case Filter
-                Case PpShapeFormat.ppShapeFormatWMF
+                Case PpShapeFormat.ppShapeFormatEMF
                     File.WriteAllBytes(PathName, metafileBytes)
                 Case PpShapeFormat.ppShapeFormatPNG
                     Using bmp As New Bitmap(Math.Max(1, CInt(w)), Math.Max(1, CInt(h))), fs = File.Create(PathName)

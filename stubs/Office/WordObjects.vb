@@ -128,6 +128,12 @@ Namespace Microsoft.Office.Interop.Word
             End Set
         End Property
 
+        Public WriteOnly Property PreferredWidth As Single
+            Set(value As Single)
+                SetState("PreferredWidth", value)
+            End Set
+        End Property
+
         Public ReadOnly Property Title As String
             Get
                 Return If(Props?.TableCaption?.Val?.Value, "")
@@ -395,9 +401,16 @@ Namespace Microsoft.Office.Interop.Word
         Friend Sub New(owner As StoryObject)
             Me.owner = owner
         End Sub
+        ''' <summary>In line with text, a floating picture becomes an inline shape, as in Word; a
+        ''' text box stays a floating shape.</summary>
         Public WriteOnly Property Type As WdWrapType
             Set(value As WdWrapType)
-                owner.SetState("WrapType", value)
+                Dim anchor = owner.El.GetFirstChild(Of WP.Anchor)()
+                If value <> WdWrapType.wdWrapInline OrElse anchor Is Nothing OrElse anchor.Descendants(Of W.TextBoxContent)().Any() Then Return
+                anchor.InsertBeforeSelf(New WP.Inline(anchor.GetFirstChild(Of WP.Extent)().CloneNode(True), anchor.GetFirstChild(Of WP.DocProperties)().CloneNode(True),
+                                                      anchor.GetFirstChild(Of DocumentFormat.OpenXml.Drawing.Graphic)().CloneNode(True)))
+                anchor.Remove()
+                owner.Story.Invalidate()
             End Set
         End Property
     End Class
