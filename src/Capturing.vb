@@ -11,7 +11,7 @@ Public Class Capturing
     Private wordApplication As Word.Application
     Private wordDocument As Word.Document
     Private capturedObjectCounter As Int32 = 0
-    Private pptAapplication As PowerPoint.Application
+    Private pptApplication As PowerPoint.Application
     Private pptPresentation As PowerPoint.Presentation
     Private pptSlide As PowerPoint.Slide
 
@@ -26,18 +26,18 @@ Public Class Capturing
     End Sub
 
     Public Sub doCapturing(types As List(Of String), within As List(Of String), action As String)
-        Me.pptAapplication = New PowerPoint.Application
-        Me.pptPresentation = Me.pptAapplication.Presentations.Add(Microsoft.Office.Core.MsoTriState.msoFalse)
+        Me.pptApplication = New PowerPoint.Application
+        Me.pptPresentation = Me.pptApplication.Presentations.Add(Microsoft.Office.Core.MsoTriState.msoFalse)
         ' One blank slide with no placeholders is reused for every paste.
         Me.pptSlide = Me.pptPresentation.Slides.Add(1, PowerPoint.PpSlideLayout.ppLayoutBlank)
         ' Earlier ilgw_CAPTURE bookmarks are removed so a rerun does not keep names from a
         ' previous numbering. They are listed first, as deleting from the live collection while
         ' walking it would skip some.
-        If (action = Me.setBookmark) Then
-            Dim myr As Microsoft.Office.Interop.Word.Bookmark
-            For Each myr In Me.wordDocument.Range.Bookmarks.Cast(Of Word.Bookmark)().ToList()
-                If (myr.Name.StartsWith("ilgw_CAPTURE")) Then
-                    myr.Delete()
+        If (action = setBookmark) Then
+            Dim mybookmark As Microsoft.Office.Interop.Word.Bookmark
+            For Each mybookmark In Me.wordDocument.Range.Bookmarks.Cast(Of Word.Bookmark)().ToList()
+                If (mybookmark.Name.StartsWith("ilgw_CAPTURE")) Then
+                    mybookmark.Delete()
                 End If
             Next
         End If
@@ -49,7 +49,7 @@ Public Class Capturing
             Me.captureAllObjects(types, within, action)
         Finally
             Me.pptPresentation.Close()
-            Me.pptAapplication.Quit()
+            Me.pptApplication.Quit()
         End Try
     End Sub
 
@@ -98,14 +98,14 @@ Public Class Capturing
         End If
 
         If (within.Contains("FOOTNOTE")) Then
-            For Each myfollow As Microsoft.Office.Interop.Word.Footnote In Me.wordDocument.Footnotes
-                Me.captureAllObjectsInRange(myfollow.Range, types, action)
+            For Each myfootnote As Microsoft.Office.Interop.Word.Footnote In Me.wordDocument.Footnotes
+                Me.captureAllObjectsInRange(myfootnote.Range, types, action)
             Next
         End If
 
         If (within.Contains("ENDNOTE")) Then
-            For Each myfollow As Microsoft.Office.Interop.Word.Endnote In Me.wordDocument.Endnotes
-                Me.captureAllObjectsInRange(myfollow.Range, types, action)
+            For Each myendnote As Microsoft.Office.Interop.Word.Endnote In Me.wordDocument.Endnotes
+                Me.captureAllObjectsInRange(myendnote.Range, types, action)
             Next
         End If
 
@@ -130,8 +130,8 @@ Public Class Capturing
                 ' The comments pane is opened before comment ranges are walked, because every
                 ' capture goes through the window's Selection.
                 Me.wordApplication.ActiveWindow.View.SplitSpecial = Microsoft.Office.Interop.Word.WdSpecialPane.wdPaneComments
-                For Each myfollow As Microsoft.Office.Interop.Word.Comment In Me.wordDocument.Comments
-                    Me.captureAllObjectsInRange(myfollow.Range, types, action)
+                For Each mycomment As Microsoft.Office.Interop.Word.Comment In Me.wordDocument.Comments
+                    Me.captureAllObjectsInRange(mycomment.Range, types, action)
                 Next
             End If
         End If
@@ -172,7 +172,7 @@ Public Class Capturing
             ' Each object has its own error handler, so one failing object does not stop the
             ' rest of the range.
             Try
-                If (action = Me.doCapture) Then
+                If (action = doCapture) Then
                     ' Only the capture pass makes floating shapes inline. The bookmark pass
                     ' leaves the layout unchanged.
                     myshape.WrapFormat.Type = Word.WdWrapType.wdWrapInline
@@ -196,8 +196,6 @@ Public Class Capturing
         For Each myinlineshape As Microsoft.Office.Interop.Word.InlineShape In myinlineshapes
             Util.messageDebug("... capturing one inlineShape")
             Try
-                If (action = Me.doCapture) Then
-                End If
                 myinlineshape.Select()
                 Me.captureSelection("INLINESHAPE", -1, action)
             Catch ex As Exception
@@ -216,8 +214,6 @@ Public Class Capturing
         For Each myomath As Microsoft.Office.Interop.Word.OMath In myrange.OMaths
             Util.messageDebug("... capturing one omath")
             Try
-                If (action = Me.doCapture) Then
-                End If
                 myomath.Range.Select()
                 Me.captureSelection("OMATH", -1, action)
             Catch ex As Exception
@@ -241,7 +237,7 @@ Public Class Capturing
 
             ' Tables are moved to the left margin and unwrapped only in the capture pass,
             ' before any rows are copied.
-            If (action = Me.doCapture) Then
+            If (action = doCapture) Then
 
                 mytable.Rows.HorizontalPosition = 0
                 mytable.Rows.VerticalPosition = 0
@@ -286,7 +282,6 @@ Public Class Capturing
                                 myspan.SetRange(mycell.Range.Start, mybookmark.End)
                                 If (myspan.Text <> Nothing) Then
                                     renderpagebreaks(mycell.RowIndex) = True
-                                Else
                                 End If
                             End If
                         Else
@@ -398,18 +393,18 @@ Public Class Capturing
             capturedObjectName = "ilgw_CAPTURE_" & type.ToUpper & "_" & Me.capturedObjectCounter
         End If
 
-        If (action = Me.setBookmark) Then
+        If (action = setBookmark) Then
 
             Me.wordDocument.ActiveWindow.Selection.Range.Bookmarks.Add(capturedObjectName)
 
-        ElseIf (action = Me.doCapture) Then
+        ElseIf (action = doCapture) Then
 
             Me.wordDocument.ActiveWindow.Selection.Copy()
-            Dim myslides As PowerPoint.ShapeRange = Nothing
+            Dim pastedShapes As PowerPoint.ShapeRange = Nothing
             Try
-                myslides = Me.pptSlide.Shapes.PasteSpecial(PowerPoint.PpPasteDataType.ppPasteEnhancedMetafile, Microsoft.Office.Core.MsoTriState.msoFalse)
+                pastedShapes = Me.pptSlide.Shapes.PasteSpecial(PowerPoint.PpPasteDataType.ppPasteEnhancedMetafile, Microsoft.Office.Core.MsoTriState.msoFalse)
 
-                Dim pasted As PowerPoint.Shape = myslides.Item(1)
+                Dim pasted As PowerPoint.Shape = pastedShapes.Item(1)
 
                 ' Lowering the top and right crop by 20 points each enlarges the exported area
                 ' on those edges.
@@ -441,8 +436,8 @@ Public Class Capturing
 
             ' The pasted shape is removed even after a failed export, so the single slide
             ' never accumulates shapes from earlier captures.
-            If (Not IsNothing(myslides)) Then
-                myslides.Delete()
+            If (Not IsNothing(pastedShapes)) Then
+                pastedShapes.Delete()
             End If
 
         End If
@@ -459,7 +454,7 @@ Public Class Capturing
             If (i > 0) Then
                 result += ", "
             End If
-            result += (list(i)).ToString()
+            result += list(i)
         Next
         result += "}"
         Return result
