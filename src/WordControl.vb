@@ -265,7 +265,7 @@ Public Class WordControl
         Util.messageDebug("Word build=" + oWord.Build.ToString)
 
         Dim afterProcs As Process() = System.Diagnostics.Process.GetProcessesByName("winword")
-        wordProcessId = (GetProcessDelta(beforeProcs, afterProcs))
+        wordProcessId = GetProcessDelta(beforeProcs, afterProcs)
         Util.messageData(MODULE_NAME, Util.nameValuePair("pid", wordProcessId.ToString))
         Util.messageData(MODULE_NAME, "environment", Util.nameValuePair("version", System.Environment.Version.ToString))
         Util.messageData(MODULE_NAME, Util.nameValuePair("version", oWord.Version))
@@ -472,7 +472,7 @@ Public Class WordControl
         Try
 
             ' ensure clipboard is cleared
-            OpenClipboard(0)
+            OpenClipboard(IntPtr.Zero)
             EmptyClipboard()
             CloseClipboard()
 
@@ -496,7 +496,7 @@ Public Class WordControl
         Try
             If wordIsOpen Then
                 ' ensure clipboard is cleared
-                OpenClipboard(0)
+                OpenClipboard(IntPtr.Zero)
                 EmptyClipboard()
                 CloseClipboard()
 
@@ -615,7 +615,6 @@ Public Class WordControl
         Util.messageDebug("objectInfo(" & fileName & ") enter")
 
 
-        Dim all As Word.Range = wordDocument.Range()
         Dim utf8 As New UTF8Encoding
         Dim writer As New XmlTextWriter(fileName, utf8)
         Dim cPara As Integer = 0
@@ -755,11 +754,9 @@ Public Class WordControl
         End If
         Util.messageDebug("firstPage=" & firstPage.ToString & ", lastPage=" & pageCountMax.ToString)
 
-        Dim pageNum As String
-        Dim pageNumInt As Integer
+        Dim pageNum As Integer
 
-        For pageNumInt = firstPage To pageCountMax
-            pageNum = pageNumInt
+        For pageNum = firstPage To pageCountMax
             ' GoTo puts the selection at the start of the page, and Bookmarks.Add without a range
             ' marks the current selection.
             wordDocument.ActiveWindow.Selection.GoTo(What:=WdGoToItem.wdGoToPage, Which:=WdGoToDirection.wdGoToFirst, Count:=pageNum)
@@ -834,8 +831,8 @@ Public Class WordControl
         Util.messageDebug("processSingleTable() enter")
         With Me
             Dim s As Word.Style = mytable.Style
-            Dim rang As String = mytable.Range.Text
-            rang = rang.Substring(0, Math.Min(20, rang.Length))
+            Dim tableText As String = mytable.Range.Text
+            tableText = tableText.Substring(0, Math.Min(20, tableText.Length))
 
             Util.messageDebug("  - process one table: style=" + s.NameLocal + "/type=" + s.Type.ToString + "/desc=" + s.Description + " - start")
 
@@ -855,7 +852,7 @@ Public Class WordControl
                     If (s.NameLocal = tableStyle) Then
                         skipTable = True
                         skipRecurse = noRecurse
-                        Util.messageDebug("  - skipping table with style " + tableStyle.ToString + " (" + rang + ")")
+                        Util.messageDebug("  - skipping table with style " + tableStyle + " (" + tableText + ")")
                         Exit For
                     End If
                 Next
@@ -912,7 +909,6 @@ Public Class WordControl
 
                 'If having tables start at the left page margin is a target, here is how to do it
                 Dim al As WdRowAlignment = mytable.Rows.Alignment
-                Dim aaf As Boolean = mytable.AllowAutoFit
                 Dim lindent As Single = mytable.Rows.LeftIndent
                 Dim ptw As WdPreferredWidthType = mytable.PreferredWidthType
                 Dim rws As Integer = mytable.Rows.WrapAroundText
@@ -935,11 +931,10 @@ Public Class WordControl
                 For Each c In mytable.Range.Cells
                     ' Logs at rows 10, 20, 30 and so on, first column only, as progress on long
                     ' tables.
-                    If (Math.Truncate(CDbl(c.RowIndex) Mod 10) = 0) And c.ColumnIndex = 1 Then
+                    If (c.RowIndex Mod 10 = 0) And c.ColumnIndex = 1 Then
                         Util.messageInfo("...keep alive: table width calculation, now at row " & c.RowIndex.ToString)
                     End If
                     Dim rowIndex As Integer = c.RowIndex
-                    Dim colIndex As Integer = c.ColumnIndex
                     Dim cellWidth As Single = c.Width
                     Dim cellPW As Single = c.PreferredWidth
                     Dim cellPWT As WdPreferredWidthType = c.PreferredWidthType
@@ -981,7 +976,7 @@ Public Class WordControl
                 If chunkingUsed Then
                     ' the table could be cropped, 
                     'but we do not do it because we simply want a faithful representation
-                    Util.messageDebug("  determined: table starting with '" + rang + "...' can be captured optimized (action=" + action.ToString + ")")
+                    Util.messageDebug("  determined: table starting with '" + tableText + "...' can be captured optimized (action=" + action + ")")
 
                     mytable.Select()
                     wordDocument.ActiveWindow.Selection.Copy()
@@ -1012,7 +1007,7 @@ Public Class WordControl
 
                     Util.messageDebug("captureAllTablesInRange() process one table (optimized) - end")
                 Else
-                    Util.messageDebug("  determined: table starting with '" + rang + "...' must be captured in chunks")
+                    Util.messageDebug("  determined: table starting with '" + tableText + "...' must be captured in chunks")
 
                     Dim DUMMYWIDTH As Single = 0
 
@@ -1026,7 +1021,7 @@ Public Class WordControl
                         RowsBreakArr(a) = False
                     Next
                     For Each mycel As Word.Cell In mytable.Range.Cells
-                        If (Math.Truncate(CDbl(mycel.RowIndex) Mod 10) = 0) And mycel.ColumnIndex = 1 Then
+                        If (mycel.RowIndex Mod 10 = 0) And mycel.ColumnIndex = 1 Then
                             Util.messageInfo("...keep alive: pagebreak info collection, now at row " & mycel.RowIndex.ToString)
                         End If
 
@@ -1573,9 +1568,9 @@ Public Class WordControl
                 Catch e As Exception
                     ok = False
                     If (context = C_TABLE) Then
-                        Util.messageError("... error in replacing PasteSpecial: " + e.Message.ToString)
+                        Util.messageError("... error in replacing PasteSpecial: " + e.Message)
                     Else
-                        Util.messageDebug("... error in replacing PasteSpecial: " + e.Message.ToString)
+                        Util.messageDebug("... error in replacing PasteSpecial: " + e.Message)
                     End If
                 End Try
 
@@ -1611,9 +1606,9 @@ Public Class WordControl
                 Catch e As Exception
                     ok = False
                     If (context = C_TABLE) Then
-                        Util.messageError("... error in PasteSpecial: " + e.Message.ToString)
+                        Util.messageError("... error in PasteSpecial: " + e.Message)
                     Else
-                        Util.messageDebug("... error in PasteSpecial: " + e.Message.ToString)
+                        Util.messageDebug("... error in PasteSpecial: " + e.Message)
                     End If
                 End Try
 
@@ -1662,7 +1657,7 @@ Public Class WordControl
                         ' document and is only logged.
                         wordDocument.ActiveWindow.Selection.Delete()
                     Catch excep As Exception
-                        Util.messageDebug("... could not delete temporary capture graphic: " + excep.Message.ToString)
+                        Util.messageDebug("... could not delete temporary capture graphic: " + excep.Message)
                     End Try
                 End If
 
@@ -1677,7 +1672,7 @@ Public Class WordControl
 
         Catch exc As Exception
             ok = False
-            Util.messageDebug("... error occured: " + exc.Message.ToString +
+            Util.messageDebug("... error occured: " + exc.Message +
                               "  ## Stacktrace:  " + New Diagnostics.StackTrace(exc).ToString)
         End Try
 
@@ -1757,7 +1752,7 @@ Public Class WordControl
                     success = False
                 End If
             Catch e As Exception
-                Util.messageError("... exception: " + e.Message.ToString)
+                Util.messageError("... exception: " + e.Message)
                 foundMetafile = False
                 success = False
             Finally
@@ -1797,7 +1792,7 @@ Public Class WordControl
             ' UTF-8 encoding.
             Dim output As String = wordDocument.ActiveWindow.Selection.WordOpenXML
             Using sw = New StreamWriter(fileName)
-                sw.Write(output.ToString())
+                sw.Write(output)
             End Using
 
             saveSelectionToFormat = True
@@ -1813,7 +1808,7 @@ Public Class WordControl
                     ' overwrite, so an existing file makes the write fail, and False is returned.
                     .Type = 1
                     .Open()
-                    .Write(wordDocument.ActiveWindow.Selection.EnhMetaFileBits)
+                    .Write(BuffEMF)
                     .SaveToFile(fileName)
                     .Close()
                 End With
@@ -1962,7 +1957,7 @@ Public Class WordControl
             wordDocument.ActiveWindow.Selection.Collapse(WdCollapseDirection.wdCollapseStart)
             For Each bookmark As Word.Bookmark In wordDocument.ActiveWindow.Selection.Range.Bookmarks
                 If bookmark.Name.StartsWith(capturingBookmarkPrefix) Then
-                    Util.messageDebug("found bookmark " + bookmark.Name.ToString + " for shape object in start-collapsed range")
+                    Util.messageDebug("found bookmark " + bookmark.Name + " for shape object in start-collapsed range")
                     Return bookmark.Name
                 End If
             Next
@@ -2087,17 +2082,17 @@ Public Class WordControl
 
         Util.messageInfo("**TABLES** " + tables.ToString)
 
-        For Each ta As Word.Table In tables
+        For Each table As Word.Table In tables
             Util.messageInfo("Table has bookmarks:")
-            For Each bm As Word.Bookmark In ta.Range.Bookmarks
-                Util.messageInfo("    " + bm.Name.ToString)
+            For Each bm As Word.Bookmark In table.Range.Bookmarks
+                Util.messageInfo("    " + bm.Name)
             Next
         Next
 
-        For Each ta As Word.InlineShape In inlineShapes
+        For Each ishape As Word.InlineShape In inlineShapes
             Util.messageInfo("Inline Shape has bookmarks:")
-            For Each bm As Word.Bookmark In ta.Range.Bookmarks
-                Util.messageInfo("    " + bm.Name.ToString)
+            For Each bm As Word.Bookmark In ishape.Range.Bookmarks
+                Util.messageInfo("    " + bm.Name)
             Next
         Next
 
@@ -2105,14 +2100,14 @@ Public Class WordControl
             Util.messageInfo("Shape has bookmarks:")
             pShape.Select()
             For Each bm As Word.Bookmark In wordDocument.ActiveWindow.Selection.Range.Bookmarks
-                Util.messageInfo("    " + bm.Name.ToString)
+                Util.messageInfo("    " + bm.Name)
             Next
         Next
 
-        For Each ta As Word.OMath In omaths
-            Util.messageInfo("OMath '" + ta.Type.ToString + "' has bookmarks:")
-            For Each bm As Word.Bookmark In ta.Range.Bookmarks
-                Util.messageInfo("    " + bm.Name.ToString)
+        For Each oOmath As Word.OMath In omaths
+            Util.messageInfo("OMath '" + oOmath.Type.ToString + "' has bookmarks:")
+            For Each bm As Word.Bookmark In oOmath.Range.Bookmarks
+                Util.messageInfo("    " + bm.Name)
             Next
         Next
 
@@ -2190,10 +2185,10 @@ Public Class WordControl
         Dim i As Long
         With myrange.Endnotes
             For i = 1 To .Count
-                Dim myfn As Word.Endnote = .Item(i)
+                Dim myen As Word.Endnote = .Item(i)
 
-                Dim radocument As Word.Range = myfn.Reference
-                Dim rafield As Word.Range = myfn.Reference
+                Dim radocument As Word.Range = myen.Reference
+                Dim rafield As Word.Range = myen.Reference
                 rafield.Collapse(WdCollapseDirection.wdCollapseStart)
                 rafield.InsertCrossReference(WdReferenceType.wdRefTypeEndnote, WdReferenceKind.wdEndnoteNumberFormatted, i)
                 rafield.End = radocument.End
