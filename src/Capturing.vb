@@ -251,7 +251,7 @@ Public Class Capturing
                     If (mycell.RowIndex > 1) Then
                         Exit For
                     End If
-                    If (mycell.Width <> 9999999.0F) Then
+                    If (mycell.Width <> Word.WdConstants.wdUndefined) Then
                         myprefwidth += mycell.Width
                     End If
                 Next

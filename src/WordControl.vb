@@ -918,7 +918,7 @@ Public Class WordControl
                 mytable.Rows.Alignment = WdRowAlignment.wdAlignRowLeft
                 mytable.Rows.WrapAroundText = 0
                 mytable.Rows.LeftIndent = 0
-                If Not lindent = 9999999 Then
+                If Not lindent = WdConstants.wdUndefined Then
                     mytable.Rows.SetLeftIndent(0, WdRulerStyle.wdAdjustNone)
                 End If
                 mytable.AllowAutoFit = False
@@ -942,10 +942,10 @@ Public Class WordControl
                     ' an undefined width falls back to its preferred width in points, otherwise it
                     ' adds 0. tableWidth is the widest row. Example: two 100pt cells with 5.4pt
                     ' padding on each side give 2 x 110.8 = 221.6.
-                    If Not cellWidth = 9999999 Then
+                    If Not cellWidth = WdConstants.wdUndefined Then
                         rowsWidth(rowIndex) = rowsWidth(rowIndex) + cellWidth + c.LeftPadding + c.RightPadding
                     Else
-                        If cellPWT = WdPreferredWidthType.wdPreferredWidthPoints And Not cellPW = 9999999 Then
+                        If cellPWT = WdPreferredWidthType.wdPreferredWidthPoints And Not cellPW = WdConstants.wdUndefined Then
                             rowsWidth(rowIndex) = rowsWidth(rowIndex) + cellPW + c.LeftPadding + c.RightPadding
                         End If
                     End If
@@ -992,16 +992,16 @@ Public Class WordControl
 
 
                     ' restore old view
-                    If Not lindent = 9999999 Then
+                    If Not lindent = WdConstants.wdUndefined Then
                         mytable.Rows.LeftIndent = lindent
                     End If
-                    If Not rws = 9999999 Then
+                    If Not rws = WdConstants.wdUndefined Then
                         mytable.Rows.WrapAroundText = rws
                     End If
-                    If Not al = 9999999 Then
+                    If Not al = WdConstants.wdUndefined Then
                         mytable.Rows.Alignment = al
                     End If
-                    If Not ptw = 9999999 Then
+                    If Not ptw = WdConstants.wdUndefined Then
                         mytable.PreferredWidthType = ptw
                     End If
 
@@ -1102,16 +1102,16 @@ Public Class WordControl
                     Loop While True
 
                     ' restore old view
-                    If Not lindent = 9999999 Then
+                    If Not lindent = WdConstants.wdUndefined Then
                         mytable.Rows.LeftIndent = lindent
                     End If
-                    If Not rws = 9999999 Then
+                    If Not rws = WdConstants.wdUndefined Then
                         mytable.Rows.WrapAroundText = rws
                     End If
-                    If Not al = 9999999 Then
+                    If Not al = WdConstants.wdUndefined Then
                         mytable.Rows.Alignment = al
                     End If
-                    If Not ptw = 9999999 Then
+                    If Not ptw = WdConstants.wdUndefined Then
                         mytable.PreferredWidthType = ptw
                     End If
 

@@ -81,6 +81,9 @@ Namespace Microsoft.Office.Interop.Word
         wdPreferredWidthPercent = 2
         wdPreferredWidthPoints = 3
     End Enum
+    Public Enum WdConstants
+        wdUndefined = 9999999
+    End Enum
     Public Enum WdRulerStyle
         wdAdjustNone = 0
     End Enum

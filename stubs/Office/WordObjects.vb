@@ -248,11 +248,11 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
-        ''' <summary>From w:tcW in twips (dxa / 20 points), else 9999999 (wdUndefined).</summary>
+        ''' <summary>From w:tcW in twips (dxa / 20 points), else wdUndefined (9999999).</summary>
         Public ReadOnly Property Width As Single
             Get
                 Dim cw = CellWidth
-                If cw?.Type Is Nothing OrElse Not cw.Type.Value.Equals(W.TableWidthUnitValues.Dxa) OrElse cw.Width Is Nothing Then Return 9999999
+                If cw?.Type Is Nothing OrElse Not cw.Type.Value.Equals(W.TableWidthUnitValues.Dxa) OrElse cw.Width Is Nothing Then Return WdConstants.wdUndefined
                 Return CSng(Integer.Parse(cw.Width.Value) / 20.0)
             End Get
         End Property

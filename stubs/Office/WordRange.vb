@@ -316,7 +316,7 @@ Namespace Microsoft.Office.Interop.Word
                     wPt = pictures(1).Width
                     hPt = pictures(1).Height
                 ElseIf rows.Count > 0 Then
-                    wPt = rows.Items.Select(Function(r) r.Cells.Items.Sum(Function(c) If(c.Width = 9999999, 0, c.Width))).Max()
+                    wPt = rows.Items.Select(Function(r) r.Cells.Items.Sum(Function(c) If(c.Width = WdConstants.wdUndefined, 0, c.Width))).Max()
                     hPt = 14 * rows.Count
                 Else
                     Dim lines = rng.Text.TrimEnd(Chr(13), Chr(7)).Split(Chr(13), Chr(11), Chr(7))
