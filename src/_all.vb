@@ -32,9 +32,7 @@ Public Class Runner
         ' -1. The calling tool therefore always gets tagged output instead of an unhandled crash.
         Try
 
-            Dim result As Integer = doIt(CmdArgs)
-
-            Return result
+            Return doIt(CmdArgs)
 
         Catch ex As Exception
             Util.messageError("unexpected error '" & ex.ToString & "' in Main")
@@ -47,7 +45,7 @@ Public Class Runner
 
         Util.messageDebug("Runner.doIt() enter")
 
-        Util.messageDebug("-> running under account: " & System.Security.Principal.WindowsIdentity.GetCurrent().Name.ToString())
+        Util.messageDebug("-> running under account: " & System.Security.Principal.WindowsIdentity.GetCurrent().Name)
         Util.messageDebug("   with properties: " & _
                           "AuthenticationType=" & System.Security.Principal.WindowsIdentity.GetCurrent().AuthenticationType.ToString() & _
                           " IsAnonymous=" & System.Security.Principal.WindowsIdentity.GetCurrent().IsAnonymous.ToString() & _
@@ -258,7 +256,6 @@ Public Class Util
     Public Shared Sub listAvailableClipboardFormats(ByVal hWnd As Long)
 
         Dim formatList As System.Collections.Generic.List(Of String) = New List(Of String)
-        formatList.Clear()
         Dim clipboardFormat As Long
 
         If (OpenClipboard(hWnd) <> 0) Then
@@ -269,9 +266,7 @@ Public Class Util
 
             If clipboardFormat <> 0 Then
 
-                Dim formatCounter As Long
                 Do
-                    formatCounter = formatCounter + 1
                     formatList.Add(getFormatName(clipboardFormat))
                     clipboardFormat = EnumClipboardFormats(clipboardFormat)
                 Loop Until clipboardFormat = 0
@@ -344,7 +339,7 @@ Public Class Util
             If (count > 0) Then
                 buffer = buffer & ", "
             End If
-            buffer = buffer & list(count).ToString
+            buffer = buffer & list(count)
         Next
         buffer = buffer & "}"
         Return buffer

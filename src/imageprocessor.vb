@@ -47,7 +47,7 @@ Public Class ImageProcessor
                     messageInfo("image '" & filename & "' successfully loaded. Properties:")
 
                     messageData(MODULE_NAME, nextCommand, _
-                                nameValuePair("filename", filename.ToString()) & _
+                                nameValuePair("filename", filename) & _
                                 nameValuePair("hres_ppi", img.HorizontalResolution.ToString()) & _
                                 nameValuePair("vres_ppi", img.VerticalResolution.ToString()) & _
                                 nameValuePair("width_px", img.Width.ToString()) & _
@@ -86,9 +86,9 @@ Public Class ImageProcessor
 
                     img.Save(filename, saveformat)
 
-                    messageInfo("image saved as " & saveformat.ToString() & " in '" & filename.ToString() & "'")
+                    messageInfo("image saved as " & saveformat.ToString() & " in '" & filename & "'")
                     messageData(MODULE_NAME, nextCommand, _
-                                nameValuePair("filename", filename.ToString()) & _
+                                nameValuePair("filename", filename) & _
                                 nameValuePair("format", saveformat.ToString()) _
                     )
 
@@ -259,9 +259,9 @@ Public Class ImageProcessor
                     saveMetafileAtResolution(img, Single.Parse(dpi), saveformat, filename)
 
 
-                    messageInfo("image rendered and saved as " & saveformat.ToString() & " in '" & filename.ToString() & "' with resolution " & dpi & "dpi")
+                    messageInfo("image rendered and saved as " & saveformat.ToString() & " in '" & filename & "' with resolution " & dpi & "dpi")
                     messageData(MODULE_NAME, nextCommand, _
-                                nameValuePair("filename", filename.ToString()) & _
+                                nameValuePair("filename", filename) & _
                                 nameValuePair("format", saveformat.ToString()) & _
                                 nameValuePair("dpi", dpi) _
                     )
