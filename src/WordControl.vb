@@ -1690,7 +1690,6 @@ Public Class WordControl
     ''' </summary>
     Public Function saveClipboardToFormat(ByVal filePathNoExt As String, ByVal format As String) As Boolean
         Dim fileName As String = filePathNoExt + "." + format.ToLower()
-        Dim foundMetafile As Boolean = False ' whether there is an EMF embedded in clipboard
         Dim ok As Boolean = False    ' whether file has been exported successfully
         Dim success As Boolean = True ' whether file export has terminated successfully
         Dim ptr As IntPtr
@@ -1748,12 +1747,10 @@ Public Class WordControl
                     End If
                 Else
                     Util.messageVerbose("... we know there is no EMF")
-                    foundMetafile = False
                     success = False
                 End If
             Catch e As Exception
                 Util.messageError("... exception: " + e.Message)
-                foundMetafile = False
                 success = False
             Finally
                 Util.messageVerbose("... before clipboard is closed")
@@ -2033,8 +2030,6 @@ Public Class WordControl
                 text = ishape.AlternativeText
             Catch e As Exception
             End Try
-        ElseIf TypeOf obj Is Word.OMath Then
-            Dim oOmath As Word.OMath = CType(obj, Word.OMath)
         End If
 
 
